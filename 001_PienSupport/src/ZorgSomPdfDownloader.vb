@@ -1,0 +1,10 @@
+Imports System.Net.Http
+Imports System.IO
+
+Public Class ZorgSomPdfDownloader
+	Public Function DownloadPdf(pdfUrl As String) As Stream
+		Dim httpClient = New HttpClient()
+		Dim bytes = httpClient.GetByteArrayAsync(pdfUrl).Result
+		Return New MemoryStream(bytes)
+	End Function
+End Class

@@ -1,0 +1,3 @@
+Public Class ZorgSomPlanDto
+	Public Property behandelingen As List(Of ZorgSomPlanLineDto)
+End Class

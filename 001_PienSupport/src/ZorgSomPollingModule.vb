@@ -1,0 +1,140 @@
+Imports System.Net.Http
+Imports System.Net.Http.Headers
+Imports System.IO
+
+Public Module ZorgSomPollingModule
+
+    ''' <summary>
+    ''' Property names match the JSON fields as sent, because System.Text.Json compares names
+    ''' case-sensitively by default.
+    ''' </summary>
+    Public Class ZorgSomPollingItem
+        Public Property id As Integer
+        Public Property name As String
+        Public Property url As String
+        Public Property external_pdf As Boolean
+    End Class
+    Public Class ZorgSomPollingResponse
+        Public Property data As List(Of ZorgSomPollingItem)
+    End Class
+
+    Public Async Function StartPollingAsync(pollingUrl As String, jwt As String, m_strCurrentPath As String, patientNr As String) As Task(Of String)
+        Return Await PollZorgSomAsync(pollingUrl, jwt, m_strCurrentPath, patientNr)
+    End Function
+
+    Private Async Function PollZorgSomAsync(pollingUrl As String, jwt As String, m_strCurrentPath As String, patientNr As String) As Task(Of String)
+
+        Using client As New HttpClient()
+            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", jwt)
+
+            ' Hier halen we de PDF-url op. Schrijf deze data op de disk!
+            Dim pdfUrl As String = Nothing
+
+            ' Sends at most 12 requests, with a 6-second wait after each empty answer, so it gives
+            ' up after about 72 seconds.
+            For attempt As Integer = 1 To 12 ' 12 keer → ~72 sec
+                Dim request As New HttpRequestMessage(HttpMethod.Get, pollingUrl)
+                request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", jwt)
+
+                Dim response As HttpResponseMessage = Await client.SendAsync(request)
+                Dim json As String = Await response.Content.ReadAsStringAsync()
+
+                Dim zorgSomResponse = System.Text.Json.JsonSerializer.Deserialize(Of ZorgSomPollingResponse)(json)
+
+                If zorgSomResponse IsNot Nothing AndAlso zorgSomResponse.data IsNot Nothing AndAlso zorgSomResponse.data.Count > 0 Then
+                    ' Several items may come back; the one with the highest id is taken as the
+                    ' newest.
+                    Dim latest = zorgSomResponse.data.OrderByDescending(Function(x) x.id).First
+                    ' Any data ends the loop, even when this url is empty; the check below then
+                    ' returns Nothing.
+                    pdfUrl = latest.url
+                    Exit For
+                End If
+
+                Await Task.Delay(6000) ' wacht 6 sec
+            Next
+
+            ' Callers get Nothing when no PDF url was found.
+            If String.IsNullOrWhiteSpace(pdfUrl) Then
+                ' Timeout of geen data gevonden
+                Return Nothing
+            End If
+
+            ' Download PDF
+            Dim pdfRequest As New HttpRequestMessage(HttpMethod.Get, pdfUrl)
+            pdfRequest.Headers.Authorization = New AuthenticationHeaderValue("Bearer", jwt)
+            Dim pdfResponse As HttpResponseMessage = Await client.SendAsync(pdfRequest)
+            Dim pdfBytes As Byte() = Await pdfResponse.Content.ReadAsByteArrayAsync()
+
+            ' Schrijf PDF naar disk
+            Dim fileDirectoryName As String = ""
+            fileDirectoryName += "ZorgSom "
+
+            ' Val turns a non-numeric patient number into 0 instead of throwing.
+            fileDirectoryName += FilteredFileName(Format(Val(CurrentPatient.Nummer), "(#0) 0000-0"))
+
+            fileDirectoryName += " "
+            ' Appends today's date as yyyy-MM-dd, with month and day padded to two digits.
+            fileDirectoryName += Today.Year.ToString
+            fileDirectoryName += "-"
+            fileDirectoryName += Format(Today.Month, "00")
+            fileDirectoryName += "-"
+            fileDirectoryName += Format(Today.Day, "00")
+
+            Dim directoryInfo As System.IO.DirectoryInfo = Nothing
+            directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath)
+
+            Dim teller = 0
+            Dim fileName As String = String.Empty
+            Dim fileExtension As String = ".pdf"
+
+            ' Dir returns an empty string when no file matches, so each loop stops at the first
+            ' unused number.
+            Do
+                ' teller is raised before each try, so the first name ends in _1.
+                teller += 1
+
+                ' Paths are joined without a separator, so m_strCurrentPath must end with one.
+                fileName = directoryInfo.FullName & fileDirectoryName & "_" & teller.ToString & fileExtension
+                directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath)
+                ' niet onder 0 kopen gemengd
+
+                If Dir(m_strCurrentPath & "\0", FileAttribute.Directory) <> "" Then
+                    directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath & CurrentPatient.PatientNr & "\")
+                    ' mag niet onder 0 kopen gemengd
+
+                    Do
+                        teller += 1
+                        fileName = directoryInfo.FullName & fileDirectoryName & "_" & teller.ToString & fileExtension
+                    Loop While Dir(fileName, FileAttribute.Normal) <> ""
+                Else
+                    ' Otherwise an existing patient folder is used, or the base folder if there is
+                    ' none.
+                    If Dir(m_strCurrentPath & "\" & patientNr, FileAttribute.Directory) <> "" Then      ' kijken of we al onder de patientenmap kopen
+                        Do
+                            teller += 1
+                            fileName = directoryInfo.FullName & CurrentPatient.PatientNr & "\" & fileDirectoryName & "_" & teller.ToString & fileExtension              ' we slaan het dus in de patientenmap op
+                        Loop While Dir(fileName, FileAttribute.Normal) <> ""
+                    Else
+                        Do
+                            teller += 1
+                            fileName = directoryInfo.FullName & fileDirectoryName & "_" & teller.ToString & fileExtension           ' we slaan het in de algemene map op
+                        Loop While Dir(fileName, FileAttribute.Normal) <> ""
+                    End If
+                End If
+
+            Loop While Dir(fileName, FileAttribute.Normal) <> ""
+
+
+            ' The name was unused when checked, so this creates a new file rather than overwriting
+            ' one.
+            System.IO.File.WriteAllBytes(fileName, pdfBytes)
+
+            ' Returns the full path of the saved PDF.
+            Return fileName
+        End Using
+
+    End Function
+
+
+End Module
