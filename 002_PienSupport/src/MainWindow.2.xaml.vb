@@ -185,8 +185,8 @@ Partial Public Class MainWindow
 
         ' A build number of 0 means it has not been determined yet. It is fetched once, and if it
         ' is still 0 the text "Niet bepaald" is shown.
-        If CurrentVersionTabDents() = 0 Then
-            PienSupportModule.GetCurrentVersionTabDents()
+        If CurrentVersionMeldaVik() = 0 Then
+            PienSupportModule.GetCurrentVersionMeldaVik()
         End If
 
         Dim msg As String = String.Empty
@@ -195,10 +195,10 @@ Partial Public Class MainWindow
         Else
             msg = "Versie 3 - Build "
         End If
-        If CurrentVersionTabDents() = 0 Then
+        If CurrentVersionMeldaVik() = 0 Then
             msg &= "Niet bepaald"
         Else
-            msg &= CurrentVersionTabDents().ToString()
+            msg &= CurrentVersionMeldaVik().ToString()
         End If
         msg &= String.Format(", subversie {0}", My.Application.Info.Version.ToString) & " [27-08-2026]"
 

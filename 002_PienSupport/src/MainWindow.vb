@@ -143,8 +143,8 @@ Partial Public Class MainWindow
                 CurrentPlannen.Clear()
                 CurrentPlannen = Nothing
             End If
-            Dim lstRequest_Plannen As New List(Of TabDents.PienSupport.Request.Plan)
-            Dim request_Plan As TabDents.PienSupport.Request.Plan = Nothing
+            Dim lstRequest_Plannen As New List(Of Plan)
+            Dim request_Plan As Plan = Nothing
             Dim iPlanId As Integer = 1
 
             Try
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
                             strLine &= "Laatste peildatum verzekeringsrecht: "
                             strLine &= strTemp.Substring(j + 11, 10)
                             lblCOVCheck.Text = " Laatste peildatum verzekeringsrecht: " & strTemp.Substring(j + 11, 10)
-                            Dim lstRequest_Verzekeringen As New List(Of TabDents.PienSupport.Request.Verzekering)
+                            Dim lstRequest_Verzekeringen As New List(Of Verzekering)
                             ' zoek verzekeringen in peildatum verzekeringsrecht (REMARKSCOV)
                             Dim strKnownInsuranceList() As String
                             strKnownInsuranceList = strTemp.Split(Environment.NewLine)
@@ -337,7 +337,7 @@ Partial Public Class MainWindow
                                     ' last year to one year from today.
                                     j = strKnownUntil.ToUpper.IndexOf("UZOVI:")
                                     If j > -1 Then
-                                        lstRequest_Verzekeringen.Add(New TabDents.PienSupport.Request.Verzekering With {
+                                        lstRequest_Verzekeringen.Add(New Verzekering With {
                                         .EindDatum = Today.AddYears(1),
                                         .PakketCode = strPakket,
                                         .StartDatum = "1/1/" & (Today.Year - 1).ToString,
@@ -356,7 +356,7 @@ Partial Public Class MainWindow
                         ' patiënt
                         lblStatusbar_CurrentStatus.Content = "Database openen... patiëntgegevens"
                         ' PdfPath is GetCurrentPath without its last character.
-                        CurrentPatient = New TabDents.PienSupport.Request.Patient With {
+                        CurrentPatient = New Patient With {
                             .GeboorteDatum = reader.Item("BirthDate"),
                             .PatientNr = reader.Item("Card_Number").ToString,
                             .Nummer = reader.Item("Patient_ID").ToString,
@@ -514,7 +514,7 @@ Partial Public Class MainWindow
                                         ' from the most recently read row, not from the row that
                                         ' buffered them.
                                         If strPatientPage_Honorarium(iCode) <> 0 Then
-                                            request_Plan.Behandelingen.Add(New TabDents.PienSupport.Request.PlanBehandeling With {
+                                            request_Plan.Behandelingen.Add(New PlanBehandeling With {
                                     .Code = TariffCode2TrimmedExtendedCode(strPatientPage_PlacePreFix(iCode)),
                                     .Element = strPatientPage_Element(iCode),
                                     .ItemID = strPatientPage_ItemID(iCode),
@@ -548,7 +548,7 @@ Partial Public Class MainWindow
                                     blnTreatmentWasDone = True
                                 End If
 
-                                request_Plan = New TabDents.PienSupport.Request.Plan With {
+                                request_Plan = New Plan With {
                                     .Id = iPlanId,
                                     .StandaardLatenZien = blnTreatmentWasDone
                                 }
@@ -756,7 +756,7 @@ Partial Public Class MainWindow
 
                                     ' Honorarium and MaterialCosts are sent in cents. CInt rounds,
                                     ' so 12.345 becomes 1234 under banker's rounding.
-                                    request_Plan.Behandelingen.Add(New TabDents.PienSupport.Request.PlanBehandeling With {
+                                    request_Plan.Behandelingen.Add(New PlanBehandeling With {
                                     .Code = TariffCode2TrimmedExtendedCode(strCodePlan),
                                     .Element = strElement,
                                     .ItemID = intItemID,
@@ -787,7 +787,7 @@ Partial Public Class MainWindow
                             For i As Integer = LBound(strPatientPage_PlacePreFix) To UBound(strPatientPage_PlacePreFix) - 1
                                 If strPatientPage_PlacePreFix(i) IsNot Nothing Then
                                     If strPatientPage_Honorarium(i) <> 0 Then
-                                        request_Plan.Behandelingen.Add(New TabDents.PienSupport.Request.PlanBehandeling With {
+                                        request_Plan.Behandelingen.Add(New PlanBehandeling With {
                                         .Code = TariffCode2TrimmedExtendedCode(strPatientPage_PlacePreFix(i)),
                                         .Element = strPatientPage_Element(i),
                                         .ItemID = strPatientPage_ItemID(i),
@@ -855,7 +855,7 @@ Partial Public Class MainWindow
                                 ' counts once as either done or not done.
                                 Dim intDone As Integer = 0
                                 Dim intNotDone As Integer = 0
-                                For Each oPlan As TabDents.PienSupport.Request.Plan In CurrentPlannen
+                                For Each oPlan As Plan In CurrentPlannen
                                     For Each behandeling In oPlan.Behandelingen
                                         If behandeling.IsDone Then
                                             intDone += 1

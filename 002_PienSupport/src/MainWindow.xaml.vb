@@ -5,7 +5,6 @@ Imports System.Windows
 Imports System.Windows.Controls.Primitives
 Imports Microsoft.Win32
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
@@ -86,12 +85,6 @@ Partial Public Class MainWindow
     Friend WithEvents WebBrowserPien As Microsoft.Web.WebView2.Wpf.WebView2
     Friend WithEvents WebBrowserPienOud As System.Windows.Controls.WebBrowser
     Friend WithEvents lblLoading As System.Windows.Controls.Label
-    Friend WithEvents StatusBar As System.Windows.Controls.Primitives.StatusBar
-    Friend WithEvents imgStatusbar_CurrentStatus As System.Windows.Controls.Image
-    Friend WithEvents lblStatusbar_CurrentStatus As System.Windows.Controls.Label
-    Friend WithEvents imgStatusbar_BrowserStatus As System.Windows.Controls.Image
-    Friend WithEvents lblStatusBar_Browser As System.Windows.Controls.Label
-    Friend WithEvents ProgressBar As System.Windows.Controls.ProgressBar
 
     Public Sub New()
         InitializeComponent()

@@ -26,9 +26,9 @@ Module PienSupportModule
     Private m_str509CertificateFriendlyName As String = String.Empty
     Private m_strURLPienSupportAddress As String = String.Empty
     Private m_bOpenInSeparateWindow As Boolean = False
-    Private _CurrentVerzekeringen As New List(Of MeldaVik.PienSupport.Request.Verzekering)
-    Private _CurrentPlannen As New List(Of MeldaVik.PienSupport.Request.Plan)
-    Private _CurrentPatient As MeldaVik.PienSupport.Request.Patient
+    Private _CurrentVerzekeringen As New List(Of Verzekering)
+    Private _CurrentPlannen As New List(Of Plan)
+    Private _CurrentPatient As Patient
     Private _strHTMLPien As String
     Friend Property GetCurrentPath As String
         Get
@@ -54,29 +54,29 @@ Module PienSupportModule
             m_strCurrentPath_Photos = value
         End Set
     End Property
-    Friend Property CurrentPatient As MeldaVik.PienSupport.Request.Patient
+    Friend Property CurrentPatient As Patient
         Get
             Return _CurrentPatient
         End Get
-        Set(ByVal value As MeldaVik.PienSupport.Request.Patient)
+        Set(ByVal value As Patient)
             _CurrentPatient = value
         End Set
     End Property
 
-    Friend Property CurrentVerzekeringen As List(Of MeldaVik.PienSupport.Request.Verzekering)
+    Friend Property CurrentVerzekeringen As List(Of Verzekering)
         Get
             Return _CurrentVerzekeringen
         End Get
-        Set(ByVal value As List(Of MeldaVik.PienSupport.Request.Verzekering))
+        Set(ByVal value As List(Of Verzekering))
             _CurrentVerzekeringen = value
         End Set
     End Property
 
-    Friend Property CurrentPlannen As List(Of MeldaVik.PienSupport.Request.Plan)
+    Friend Property CurrentPlannen As List(Of Plan)
         Get
             Return _CurrentPlannen
         End Get
-        Set(ByVal value As List(Of MeldaVik.PienSupport.Request.Plan))
+        Set(ByVal value As List(Of Plan))
             _CurrentPlannen = value
         End Set
     End Property
@@ -289,15 +289,15 @@ Module PienSupportModule
         End Try
     End Function
 
-    Friend Function GetPatient() As MeldaVik.PienSupport.Request.Patient
+    Friend Function GetPatient() As Patient
 
         Return CurrentPatient
 
     End Function
 
-    Friend Function GetSoftware() As MeldaVik.PienSupport.Request.Software
+    Friend Function GetSoftware() As Software
 
-        Return New MeldaVik.PienSupport.Request.Software With {
+        Return New Software With {
             .Leverancier = "MeldaVik",
             .Naam = "MeldaVik",
             .PienInterface = "3.0",
@@ -305,21 +305,21 @@ Module PienSupportModule
             }
     End Function
 
-    Friend Function GetVerzekeringen() As List(Of MeldaVik.PienSupport.Request.Verzekering)
+    Friend Function GetVerzekeringen() As List(Of Verzekering)
 
         Return CurrentVerzekeringen
 
     End Function
 
-    Friend Function GetPlannen() As List(Of MeldaVik.PienSupport.Request.Plan)
+    Friend Function GetPlannen() As List(Of Plan)
 
         Return CurrentPlannen
 
     End Function
 
-    Private Function GetPienRequest() As MeldaVik.PienSupport.Request.PienRequest
+    Private Function GetPienRequest() As PienRequest
 
-        Return New MeldaVik.PienSupport.Request.PienRequest With {
+        Return New PienRequest With {
             .Patient = GetPatient(),
             .Plannen = GetPlannen(),
             .Software = GetSoftware(),
@@ -668,7 +668,7 @@ Module PienSupportModule
 
     Friend Function GetPienCertificates() As X509Certificate2
         Try
-            Dim certificateRetriever As New MeldaVik.PienSupport.PienX509CertificateRetriever(X509CertificateFriendlyName)
+            Dim certificateRetriever As New PienX509CertificateRetriever(X509CertificateFriendlyName)
             Dim certificate As X509Certificate2 = certificateRetriever.Retrieve()
             If certificate IsNot Nothing Then
                 Return certificate
@@ -685,13 +685,13 @@ Module PienSupportModule
         _strHTMLPien = ""
         Try
             Dim strURLPienSupportAddress As String = URLPienSupportAddress
-            Dim pienRequest As MeldaVik.PienSupport.Request.PienRequest = GetPienRequest()
+            Dim pienRequest As PienRequest = GetPienRequest()
             Dim certificate As X509Certificate2 = GetPienCertificates()
             If certificate IsNot Nothing Then
                 Dim clientCreateHttpWebRequest As HttpWebRequest = (New PienWebClient(certificate)).GetHttpWebRequest(New Uri(strURLPienSupportAddress & "/reimbursement/html"))
                 Dim service As New PienSupportService(clientCreateHttpWebRequest)
                 X509CertificateFriendlyName = certificate.FriendlyName
-                Dim software As MeldaVik.PienSupport.Request.Software = GetSoftware()
+                Dim software As Software = GetSoftware()
                 Dim strHtmlReceived As String = service.GetResponseJSON(pienRequest.ToJSONString(bOnlyPolicy, SortOrderMeldaVik), software)
                 If strHtmlReceived.Length > 0 Then
                     If strHtmlReceived.Substring(0, 14) = "MeldaVik error" Then
@@ -743,13 +743,13 @@ Module PienSupportModule
         Dim strHtmlReceived As String = String.Empty
         Try
             Dim strURLPienSupportAddress As String = URLPienSupportWebAppAddress
-            Dim pienRequest As MeldaVik.PienSupport.Request.PienRequest = GetPienRequest()
+            Dim pienRequest As PienRequest = GetPienRequest()
             Dim certificate As X509Certificate2 = GetPienCertificates()
             If certificate IsNot Nothing Then
                 Dim clientCreateHttpWebRequest As HttpWebRequest = (New PienWebClient(certificate)).GetHttpWebRequest(New Uri(strURLPienSupportAddress))
                 Dim service As New PienSupportService(clientCreateHttpWebRequest)
                 X509CertificateFriendlyName = certificate.FriendlyName
-                Dim software As MeldaVik.PienSupport.Request.Software = GetSoftware()
+                Dim software As Software = GetSoftware()
                 Dim strResponse As String = service.GetResponseJSON(pienRequest.ToJSONString(bOnlyPolicy, SortOrderMeldaVik), software)
                 If strResponse IsNot Nothing Then
                     'open MeldaVik web browser
@@ -840,13 +840,13 @@ Module PienSupportModule
         Dim strHtmlReceived As String = String.Empty
         Try
             Dim strURLPienSupportAddress As String = URLPienSupportAddress
-            Dim pienRequest As MeldaVik.PienSupport.Request.PienRequest = GetPienRequest()
+            Dim pienRequest As PienRequest = GetPienRequest()
             Dim certificate As X509Certificate2 = GetPienCertificates()
             If certificate IsNot Nothing Then
                 Dim clientCreateHttpWebRequest As HttpWebRequest = (New PienWebClient(certificate)).GetHttpWebRequest(New Uri(strURLPienSupportAddress & "/reimbursement/pdf"))
                 Dim service As New PienSupportService(clientCreateHttpWebRequest)
                 X509CertificateFriendlyName = certificate.FriendlyName
-                Dim software As MeldaVik.PienSupport.Request.Software = GetSoftware()
+                Dim software As Software = GetSoftware()
                 Dim myStream As IO.Stream = service.GetResponsePDF(pienRequest.ToJSONString(bOnlyPolicy, SortOrderMeldaVik), software, strHtmlReceived)
                 If myStream IsNot Nothing Then
                     Return myStream
