@@ -20,7 +20,7 @@ Public Class JwtTools
 			Return root.GetProperty("aud").GetString()
 		End If
 
-		Throw New Exception("Token bevat geen 'sub' veld (license ID).")
+		Throw New Exception("Token bevat geen 'aud' veld (URL).")
 	End Function
 
 	Public Shared Function DecodeJwtPayload(jwt As String) As JsonElement

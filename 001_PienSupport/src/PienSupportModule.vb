@@ -11,6 +11,7 @@ Public Module PienSupportModule
     Private _updateStatus As Action(Of String)
     Public _CurrentVerzekeringen As New List(Of Verzekering)
     Public _CurrentPlannen As New List(Of Plan)
+    Public _ZorgSomAddress As String = "https://staging.zorgsomonline.nl"
     Public Property CurrentPatient As Patient
         Get
             Return _CurrentPatient
@@ -33,6 +34,18 @@ Public Module PienSupportModule
         End Get
         Set(value As List(Of Plan))
             _CurrentPlannen = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The ZorgSom server that ZorgSomClient (/api/update_patient) and ZorgSomWebSocketClient (/ws,
+    ''' over ws or wss) talk to.
+    ''' </summary>
+    Public Property ZorgSomAddress As String
+        Get
+            Return _ZorgSomAddress
+        End Get
+        Set(value As String)
+            _ZorgSomAddress = value
         End Set
     End Property
 
@@ -217,7 +230,7 @@ Public Module PienSupportModule
             If lCountSurfaces \ 10000 = 8 Then
                 strUPT = " CU" & strUPT
             ElseIf lCountSurfaces \ 10000 Mod 10 = 9 Then
-                strUPT = strUPT & "CV" & strUPT
+                strUPT = "CV" & strUPT
             ElseIf lCountSurfaces \ 1000 Mod 10 = 5 Then
                 If lTariffPrivate_ID = 32761 Then
                     strUPT = strUPT + "A"

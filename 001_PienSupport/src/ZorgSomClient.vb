@@ -17,7 +17,7 @@ Public Class ZorgSomClient
 		Dim json = JsonSerializer.Serialize(dto)
 		Dim content = New StringContent(json, Text.Encoding.UTF8, "application/json")
 
-		Dim url = "https://staging.zorgsomonline.nl/api/update_patient"
+		Dim url = ZorgSomAddress & "/api/update_patient"
 
 		Return Await _httpClient.PostAsync(url, content)
 	End Function

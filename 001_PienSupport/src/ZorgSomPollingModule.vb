@@ -89,11 +89,8 @@ Public Module ZorgSomPollingModule
             Dim fileExtension As String = ".pdf"
 
             ' Dir returns an empty string when no file matches, so each loop stops at the first
-            ' unused number.
+            ' unused number. Only the inner loops raise teller, so the first name ends in _1.
             Do
-                ' teller is raised before each try, so the first name ends in _1.
-                teller += 1
-
                 ' Paths are joined without a separator, so m_strCurrentPath must end with one.
                 fileName = directoryInfo.FullName & fileDirectoryName & "_" & teller.ToString & fileExtension
                 directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath)

@@ -38,7 +38,7 @@ Public Class ZorgSomWebSocketClient
     End Sub
 
     Public Async Function ConnectAsync() As Task
-        Await _ws.ConnectAsync(New Uri("wss://staging.zorgsomonline.nl/ws"), CancellationToken.None)
+        Await _ws.ConnectAsync(New Uri(Text.RegularExpressions.Regex.Replace(ZorgSomAddress, "^http", "ws") & "/ws"), CancellationToken.None)
     End Function
 
     Public Async Function ListenAsync() As Task

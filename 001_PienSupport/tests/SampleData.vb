@@ -20,4 +20,12 @@ Friend Module SampleData
         done.Behandelingen.Add(New PlanBehandeling With {.ItemID = 3, .Code = "M01", .Keren = 1, .Honorarium = 2000, .TreatmentDate = New Date(2026, 2, 10), .IsDone = True})
         CurrentPlannen = New List(Of Plan) From {open, done}
     End Sub
+
+    ''' <summary>
+    ''' An unsigned token with the given payload, in the three base64url parts of a JWT.
+    ''' </summary>
+    Friend Function Jwt(payload As String) As String
+        Dim part As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(payload)).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+        Return "eyJhbGciOiJub25lIn0." & part & ".c2lnbmF0dXJl"
+    End Function
 End Module
