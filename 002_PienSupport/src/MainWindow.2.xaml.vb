@@ -48,7 +48,7 @@ Partial Public Class MainWindow
                     End If
                 End If
 
-                regKey.SetValue("SortOrder_TabDents", RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_TabDents.IsChecked)
+                regKey.SetValue("SortOrder_TabDents", RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
 
                 ' Production and test settings use different value names, so both can live under
                 ' the same registry key.

@@ -17,8 +17,6 @@ Partial Public Class MainWindow
 
     'Initialisaties
 
-    Friend WithEvents RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik As RibbonRadioButton
-
 #Region "Validate"
     ''' <summary>
     ''' Finds the DatePicker that owns the edited text, then checks the typed date and corrects or

@@ -881,7 +881,7 @@ Partial Public Class MainWindow
                             m_bIsPolicyShowing = PolicyOnly
                         End If
 
-                        blnIsTabDents = CBool(RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_TabDents.IsChecked)
+                        blnIsTabDents = CBool(RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
                         ' ShowPien returns an empty string on success. Any other text is shown to
                         ' the user in white.
                         strPienMessageForeColor = ShowPien(blnGoToPolicyPage, blnIsTabDents)

@@ -36,55 +36,6 @@ Partial Public Class MainWindow
     Private Const SaveResult_NotSaved As String = NonPrintableASCII_160 & "Resultaat" & NonPrintableASCII_160 & "bevraging" & NonPrintableASCII_160
     Private Const SaveResult_Saved As String = NonPrintableASCII_160 & "Resultaat" & NonPrintableASCII_160 & "bevraging opgeslagen "
 
-    Friend WithEvents MainWindowPien As MainWindow
-    Friend WithEvents LayoutRoot As System.Windows.Controls.Grid
-    Friend WithEvents Ribbon As System.Windows.Controls.Ribbon.Ribbon
-    Friend WithEvents RibbonQuickAccessToolBar As System.Windows.Controls.Ribbon.RibbonQuickAccessToolBar
-    Friend WithEvents RibbonApplicationMenu As System.Windows.Controls.Ribbon.RibbonApplicationMenu
-    Friend WithEvents RibbonApplicationMenu_About As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonApplicationMenu_Close As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonApplicationMenuMenuItem_Save As System.Windows.Controls.Ribbon.RibbonApplicationMenuItem
-    Friend WithEvents RibbonApplicationMenuMenuItem_Print As System.Windows.Controls.Ribbon.RibbonApplicationMenuItem
-    Friend WithEvents RibbonApplicationMenuMenuItem_WebApp As System.Windows.Controls.Ribbon.RibbonApplicationMenuItem
-    Friend WithEvents RibbonApplicationMenuMenuItem_Setting As System.Windows.Controls.Ribbon.RibbonApplicationMenuItem
-    Friend WithEvents RibbonApplicationMenuMenuItem_PDF As System.Windows.Controls.Ribbon.RibbonApplicationMenuItem
-    Friend WithEvents RibbonTab_Start As System.Windows.Controls.Ribbon.RibbonTab
-    Friend WithEvents RibbonTab_Tab_Start_Group_Patient As System.Windows.Controls.Ribbon.RibbonGroup
-    Friend WithEvents lblAanschrijfnaam As System.Windows.Controls.TextBlock
-    Friend WithEvents lblGeboortedatum As System.Windows.Controls.TextBlock
-    Friend WithEvents lblGeboortedatum_Value As System.Windows.Controls.TextBlock
-    Friend WithEvents lblPatient As System.Windows.Controls.TextBlock
-    Friend WithEvents lblPatientnummer As System.Windows.Controls.TextBlock
-    Friend WithEvents RibbonTab_Tab_Start_Group_Patient_Image_Gender As System.Windows.Controls.Image
-    Friend WithEvents lblCOVCheck As System.Windows.Controls.TextBlock
-    Friend WithEvents RibbonTab_Tab_Start_Group_SelectDate As System.Windows.Controls.Ribbon.RibbonGroup
-    Friend WithEvents lblEstimatePresent As System.Windows.Controls.Label
-    Friend WithEvents BtnMonth_From_Previous As System.Windows.Controls.Button
-    Friend WithEvents RibbonButton_Month_From_Previous As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents lblDate_From As System.Windows.Controls.Label
-    Friend WithEvents DatePicker_From As System.Windows.Controls.DatePicker
-    Friend WithEvents BtnMonth_From_Next As System.Windows.Controls.Button
-    Friend WithEvents RibbonButton_Month_From_Next As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents BtnMonth_Until_Previous As System.Windows.Controls.Button
-    Friend WithEvents RibbonButton_Month_Until_Previous As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents lblDate_Until As System.Windows.Controls.Label
-    Friend WithEvents DatePicker_Until As System.Windows.Controls.DatePicker
-    Friend WithEvents BtnMonth_Until_Next As System.Windows.Controls.Button
-    Friend WithEvents RibbonButton_Month_Until_Next As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_SelectDate_Select As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_TabDents As System.Windows.Controls.Ribbon.RibbonRadioButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_UPT As System.Windows.Controls.Ribbon.RibbonRadioButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_Pdf As System.Windows.Controls.Ribbon.RibbonGroup
-    Friend WithEvents RibbonTab_Tab_Start_Group_Pdf_RibbonButton_Save As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_Pdf_RibbonButton_Print As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_Pdf_RibbonButton_WebApp As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents RibbonTab_Tab_Start_Group_Policy As System.Windows.Controls.Ribbon.RibbonGroup
-    Friend WithEvents RibbonTab_Tab_Start_Group_Policy_Policy As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents cmdExpand As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents cmdHelp As System.Windows.Controls.Ribbon.RibbonButton
-    Friend WithEvents WebBrowserPien As Microsoft.Web.WebView2.Wpf.WebView2
-    Friend WithEvents WebBrowserPienOud As System.Windows.Controls.WebBrowser
-    Friend WithEvents lblLoading As System.Windows.Controls.Label
 
     Public Sub New()
         InitializeComponent()
@@ -143,11 +94,11 @@ Partial Public Class MainWindow
                 ' When this value is missing, the radio buttons keep their state from the XAML.
                 If My.Computer.Registry.CurrentUser.OpenSubKey(RegistryPath & "PienSupport").GetValue("SortOrder_TabDents") IsNot Nothing Then
                     If CBool(My.Computer.Registry.CurrentUser.OpenSubKey(RegistryPath & "PienSupport").GetValue("SortOrder_TabDents")) Then
-                        RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_TabDents.IsChecked = True
+                        RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked = True
                         RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_UPT.IsChecked = False
                     Else
                         RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_UPT.IsChecked = True
-                        RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_TabDents.IsChecked = False
+                        RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked = False
                     End If
                 End If
 
