@@ -338,7 +338,7 @@ Public Module PienSupportModule
         If strResult.Length > 245 Then strResult = strResult.Substring(0, 245)
         Return strResult.Trim
     End Function
-    Private Function extractUrlFromWebappInitPage(htmlWebappInit As String) As String
+    Public Function extractUrlFromWebappInitPage(htmlWebappInit As String) As String
         ' Redirect from webappinit2.html
 
         If InStr(htmlWebappInit, "redirector").ToString.Length = 0 Then Return ""

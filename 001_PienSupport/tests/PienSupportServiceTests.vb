@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net
-Imports System.Reflection
 
 ''' <summary>
 ''' The Pien Support query as ShowPien, ShowPdf and ShowWebApp join it: PienWebClient's
@@ -46,8 +45,7 @@ Public Class PienSupportServiceTests
     Public Sub WebAppStartPageYieldsTheWebAppAddress()
         Dim page As String = Service(_standIn.Address & "/calculation/v1/init-webapp").GetResponseJSON(RequestText(), GetSoftware())
 
-        Dim extract As MethodInfo = GetType(PienSupportModule).GetMethod("extractUrlFromWebappInitPage", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim url As String = CStr(extract.Invoke(Nothing, {page}))
+        Dim url As String = extractUrlFromWebappInitPage(page)
         Assert.StartsWith(_standIn.Address & "/webapp/", url)
         Assert.Contains("Behandeling V21", New WebClient().DownloadString(url))
     End Sub
