@@ -36,7 +36,6 @@ Partial Public Class MainWindow
     Private Const SaveResult_NotSaved As String = NonPrintableASCII_160 & "Resultaat" & NonPrintableASCII_160 & "bevraging" & NonPrintableASCII_160
     Private Const SaveResult_Saved As String = NonPrintableASCII_160 & "Resultaat" & NonPrintableASCII_160 & "bevraging opgeslagen "
 
-
     Public Sub New()
         InitializeComponent()
     End Sub
