@@ -46,6 +46,7 @@ Module Program
 
         ZorgSomAddress = JwtTools.GetURLFromJwt(token)
         Console.WriteLine("ZorgSom: " & ZorgSomAddress & ", licence " & JwtTools.GetLicenseIdFromJwt(token))
+        Dim earlierLiveFiles As String() = Directory.GetFiles(Path.GetTempPath(), "zorgsom *.pdf")
         Dim liveChannel As Task = New ZorgSomService(token).StartWebSocketAsync()
         Threading.Thread.Sleep(1000)
 
@@ -55,9 +56,9 @@ Module Program
         Dim saved As String = StartPollingAsync(pollingUrl, token, Directory.GetCurrentDirectory() & Path.DirectorySeparatorChar, CurrentPatient.PatientNr).Result
         Console.WriteLine("ZorgSom polling: PDF saved as " & saved)
 
-        Dim liveFile As String = Path.Combine(Path.GetTempPath(), "zorgsom.pdf")
         Threading.Thread.Sleep(1000)
-        Console.WriteLine("ZorgSom live channel: " & If(IO.File.Exists(liveFile), "PDF written to " & liveFile, "no PDF yet"))
+        Dim liveFile As String = Directory.GetFiles(Path.GetTempPath(), "zorgsom *.pdf").Except(earlierLiveFiles).FirstOrDefault()
+        Console.WriteLine("ZorgSom live channel: " & If(liveFile IsNot Nothing, "PDF written to " & liveFile, "no PDF yet"))
     End Sub
 
     ''' <summary>

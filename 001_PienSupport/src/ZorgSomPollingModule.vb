@@ -23,6 +23,9 @@ Public Module ZorgSomPollingModule
     End Function
 
     Private Async Function PollZorgSomAsync(pollingUrl As String, jwt As String, m_strCurrentPath As String, patientNr As String) As Task(Of String)
+        ' The PDF is named after the patient that was current when polling started, even when
+        ' another patient is chosen while it runs.
+        Dim patient As Patient = CurrentPatient
 
         Using client As New HttpClient()
             client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", jwt)
@@ -54,7 +57,7 @@ Public Module ZorgSomPollingModule
                 Await Task.Delay(6000) ' wacht 6 sec
             Next
 
-            ' Callers get Nothing when no PDF url was found.
+            ' Callers get Nothing when no PDF url was found or the PDF could not be downloaded.
             If String.IsNullOrWhiteSpace(pdfUrl) Then
                 ' Timeout of geen data gevonden
                 Return Nothing
@@ -64,6 +67,7 @@ Public Module ZorgSomPollingModule
             Dim pdfRequest As New HttpRequestMessage(HttpMethod.Get, pdfUrl)
             pdfRequest.Headers.Authorization = New AuthenticationHeaderValue("Bearer", jwt)
             Dim pdfResponse As HttpResponseMessage = Await client.SendAsync(pdfRequest)
+            If Not pdfResponse.IsSuccessStatusCode Then Return Nothing
             Dim pdfBytes As Byte() = Await pdfResponse.Content.ReadAsByteArrayAsync()
 
             ' Schrijf PDF naar disk
@@ -71,7 +75,7 @@ Public Module ZorgSomPollingModule
             fileDirectoryName += "ZorgSom "
 
             ' Val turns a non-numeric patient number into 0 instead of throwing.
-            fileDirectoryName += FilteredFileName(Format(Val(CurrentPatient.Nummer), "(#0) 0000-0"))
+            fileDirectoryName += FilteredFileName(Format(Val(patient.Nummer), "(#0) 0000-0"))
 
             fileDirectoryName += " "
             ' Appends today's date as yyyy-MM-dd, with month and day padded to two digits.
@@ -97,7 +101,7 @@ Public Module ZorgSomPollingModule
                 ' niet onder 0 kopen gemengd
 
                 If Dir(m_strCurrentPath & "\0", FileAttribute.Directory) <> "" Then
-                    directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath & CurrentPatient.PatientNr & "\")
+                    directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath & patientNr & "\")
                     ' mag niet onder 0 kopen gemengd
 
                     Do
@@ -110,7 +114,7 @@ Public Module ZorgSomPollingModule
                     If Dir(m_strCurrentPath & "\" & patientNr, FileAttribute.Directory) <> "" Then      ' kijken of we al onder de patientenmap kopen
                         Do
                             teller += 1
-                            fileName = directoryInfo.FullName & CurrentPatient.PatientNr & "\" & fileDirectoryName & "_" & teller.ToString & fileExtension              ' we slaan het dus in de patientenmap op
+                            fileName = directoryInfo.FullName & patientNr & "\" & fileDirectoryName & "_" & teller.ToString & fileExtension              ' we slaan het dus in de patientenmap op
                         Loop While Dir(fileName, FileAttribute.Normal) <> ""
                     Else
                         Do

@@ -24,7 +24,9 @@ Public Class ZorgSomService
 	End Sub
 
 	Private Sub ShowPdfInBrowser(stream As Stream)
-		Dim tempFile = Path.Combine(Path.GetTempPath(), "zorgsom.pdf")
+		' Each PDF takes a name of its own, so one still open in a viewer that locks it does not
+		' stop the next.
+		Dim tempFile = Path.Combine(Path.GetTempPath(), "zorgsom " & Guid.NewGuid().ToString("N") & ".pdf")
 		Using fs = New FileStream(tempFile, FileMode.Create, FileAccess.Write)
 			stream.CopyTo(fs)
 		End Using

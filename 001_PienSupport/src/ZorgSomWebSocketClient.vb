@@ -44,12 +44,18 @@ Public Class ZorgSomWebSocketClient
     Public Async Function ListenAsync() As Task
         ' VB array bounds are inclusive, so New Byte(4096) holds 4097 bytes.
         Dim buffer = New ArraySegment(Of Byte)(New Byte(4096) {})
+        ' A longer text message arrives in several parts; they are gathered until its last one.
+        Dim message As New IO.MemoryStream()
         While _ws.State = WebSocketState.Open
             Dim result = Await _ws.ReceiveAsync(buffer, CancellationToken.None)
             ' Binary and close frames are skipped; the loop stops once the state leaves Open.
             If result.MessageType = WebSocketMessageType.Text Then
-                Dim msg = Encoding.UTF8.GetString(buffer.Array, 0, result.Count)
-                HandleMessage(msg)
+                message.Write(buffer.Array, 0, result.Count)
+                If result.EndOfMessage Then
+                    Dim msg = Encoding.UTF8.GetString(message.ToArray())
+                    message.SetLength(0)
+                    HandleMessage(msg)
+                End If
             End If
         End While
     End Function

@@ -20,6 +20,15 @@ Public Class ZorgSomTests
         Return Text.Json.JsonSerializer.Deserialize(Of PollingResponse)(response.Content.ReadAsStringAsync().Result).polling_url
     End Function
 
+    ''' <summary>
+    ''' Reads a file as a viewer does, beside a writer that may still be at work.
+    ''' </summary>
+    Private Shared Function ReadShared(file As String) As String
+        Using reader As New StreamReader(New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+
     Private Shared Sub WaitFor(condition As Func(Of Boolean))
         Dim until As Date = Now.AddSeconds(10)
         While Not condition() AndAlso Now < until
@@ -77,22 +86,68 @@ Public Class ZorgSomTests
     End Sub
 
     <Fact>
-    Public Sub PollingAnswersNothingWhenTheAnswerHasNoPdfAddress()
-        CurrentPlannen = New List(Of Plan)
+    Public Sub PollingFilesThePdfUnderThePatientItWasStartedFor()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder & "P1234")
 
-        Assert.Null(StartPollingAsync(PollingUrl(), _token, Path.GetTempPath(), "P1234").Result)
+        Dim polling As Task(Of String) = StartPollingAsync(PollingUrl(), _token, folder, "P1234")
+        ' Another patient is chosen while the polling runs.
+        CurrentPatient = New Patient With {.Nummer = "5678", .PatientNr = "P5678", .GeboorteDatum = New Date(1990, 1, 1)}
+
+        Dim saved As String = polling.Result
+        Assert.True(File.Exists(Path.Combine(folder, "P1234", "ZorgSom 0 0123-4 " & Today.ToString("yyyy-MM-dd") & "_1.pdf")), saved)
     End Sub
 
     <Fact>
-    Public Sub LiveChannelDownloadsAndWritesThePushedPdf()
-        Dim tempFile As String = Path.Combine(Path.GetTempPath(), "zorgsom.pdf")
-        File.Delete(tempFile)
+    Public Sub PollingAnswersNothingWhenNoPdfComesBack()
+        CurrentPlannen = New List(Of Plan)
+        Assert.Null(StartPollingAsync(PollingUrl(), _token, Path.GetTempPath(), "P1234").Result)
+
+        ' The listed PDF answers an error: nothing is saved.
+        Using server As New ScriptedServer(Function(request) If(request.Path = "/api/polling/1",
+                New StandInResponse(200, "application/json", "{""data"":[{""id"":1,""name"":""ZorgSom 1234"",""url"":""http://" & request.Header("Host") & "/pdf/1.pdf""}]}"),
+                New StandInResponse(404, "text/plain", "Onbekend adres")))
+            Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+            Assert.Null(StartPollingAsync(server.Address & "/api/polling/1", _token, folder, "P1234").Result)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LiveChannelDownloadsAndWritesEachPushedPdf()
+        Dim before As String() = Directory.GetFiles(Path.GetTempPath(), "zorgsom*.pdf")
+        Dim written As Func(Of String()) = Function() Directory.GetFiles(Path.GetTempPath(), "zorgsom*.pdf").Except(before).Where(Function(f) ReadShared(f).Contains("%%EOF")).ToArray()
         Dim listening As Task = New ZorgSomService(_token).StartWebSocketAsync()
         WaitFor(Function() _standIn.WebSocketCount = 1)
 
         PollingUrl()
-        WaitFor(Function() File.Exists(tempFile) AndAlso File.ReadAllText(tempFile).Contains("%%EOF"))
-        Assert.Contains("ZorgSom berekening voor patient 1234", File.ReadAllText(tempFile))
+        WaitFor(Function() written().Length = 1)
+        Dim first As String = Assert.Single(written())
+        Assert.Contains("ZorgSom berekening voor patient 1234", ReadShared(first))
+
+        ' The next PDF comes in while the first is still open in a viewer that locks it.
+        Using viewer As New FileStream(first, FileMode.Open, FileAccess.Read, FileShare.Read)
+            PollingUrl()
+            WaitFor(Function() written().Length = 2)
+        End Using
+        Assert.Equal(2, written().Length)
+    End Sub
+
+    <Fact>
+    Public Sub LiveChannelJoinsAMessageThatArrivesInParts()
+        Using server As New ScriptedServer(Function(request) New StandInResponse(404, "text/plain", "Onbekend adres"))
+            ZorgSomAddress = server.Address
+            Dim client As New ZorgSomWebSocketClient(_token)
+            Dim received As New List(Of String)
+            AddHandler client.PdfUrlReceived, Sub(url) received.Add(url)
+            client.ConnectAsync().Wait()
+            Dim listening As Task = client.ListenAsync()
+            WaitFor(Function() server.WebSocketCount = 1)
+
+            ' Longer than one receive of the client's buffer.
+            server.Send("{""patient_id"":""1234"",""pdf_url"":""" & server.Address & "/pdf/1.pdf"",""name"":""" & New String("x"c, 6000) & """}")
+            WaitFor(Function() received.Count > 0)
+            Assert.Equal({server.Address & "/pdf/1.pdf"}, received)
+        End Using
     End Sub
 
     <Fact>
