@@ -228,7 +228,7 @@ Public Module PienSupportModule
                 strUPT = Format(lCountSurfaces Mod 1000, "00")
             End If
             If lCountSurfaces \ 10000 = 8 Then
-                strUPT = " CU" & strUPT
+                strUPT = "CU" & strUPT
             ElseIf lCountSurfaces \ 10000 Mod 10 = 9 Then
                 strUPT = "CV" & strUPT
             ElseIf lCountSurfaces \ 1000 Mod 10 = 5 Then
@@ -341,8 +341,8 @@ Public Module PienSupportModule
     Public Function extractUrlFromWebappInitPage(htmlWebappInit As String) As String
         ' Redirect from webappinit2.html
 
-        If InStr(htmlWebappInit, "redirector").ToString.Length = 0 Then Return ""
-        If InStr(htmlWebappInit, "content").ToString.Length = 0 Then Return ""
+        If InStr(htmlWebappInit, "redirector") = 0 Then Return ""
+        If InStr(htmlWebappInit, "content") = 0 Then Return ""
         Dim words() As String
         words = htmlWebappInit.Split(";"c)
         If words.Length < 2 Then Return ""
@@ -362,7 +362,9 @@ Public Module PienSupportModule
         Dim stringbrowser As String = """"
         Dim key As RegistryKey = Nothing
         Try
-            Dim userchoiceSTR As String = CStr(Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\.htm\UserChoice", False).GetValue("ProgId"))
+            Dim userchoiceKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\.htm\UserChoice", False)
+            Dim userchoiceSTR As String = CStr(userchoiceKey.GetValue("ProgId"))
+            userchoiceKey.Close()
             key = Registry.ClassesRoot.OpenSubKey(userchoiceSTR & "\shell\open\command", False)
             ' Trim the quotation marks.
             browser = key.GetValue(Nothing).ToString.ToLower.Replace(stringbrowser & "", "")

@@ -23,7 +23,7 @@ Public Class RulesTests
             Assert.Equal("P12", UPT2Code(3012, 0, after))
             Assert.Equal("I05", UPT2Code(12005, 0, after))
             Assert.Equal("050", UPT2Code(10005, 0, after))
-            Assert.Equal(" CU12", UPT2Code(80012, 0, after))
+            Assert.Equal("CU12", UPT2Code(80012, 0, after))
             Assert.Equal("CV12", UPT2Code(90012, 0, after))
             Assert.Equal("12", UPT2Code(7012, 0, after))
             ' Ortho maintenance (pCIK) counts get three digits from 2022, TAD from 2023.
