@@ -22,47 +22,47 @@ Partial Public Class MainWindow
 
         Try
 
-            Dim regKey As RegistryKey
+            ' The key is closed at End Using, also when a SetValue call throws.
+            Using regKey As RegistryKey = My.Computer.Registry.CurrentUser.CreateSubKey(RegistryPath & "PienSupport")
+                If regKey IsNot Nothing Then
 
-            regKey = My.Computer.Registry.CurrentUser.CreateSubKey(RegistryPath & "PienSupport")
-            If regKey IsNot Nothing Then
-
-                ' Nothing is written for a minimized window, so the layout stored on the previous
-                ' close stays in the registry.
-                If Me.WindowState <> WindowState.Minimized Then
-                    If Me.WindowState = WindowState.Normal Then
-                        regKey.SetValue("IsMaximized", False)
-                        regKey.SetValue("Left", Me.Left)
-                        regKey.SetValue("Top", Me.Top)
-                        regKey.SetValue("Width", Me.Width)
-                        regKey.SetValue("Height", Me.Height)
-                    ElseIf Me.WindowState = WindowState.Maximized Then
-                        ' A maximized window stores an inset of 180 on every side, so the next
-                        ' restore opens smaller than the screen rather than full size. For
-                        ' example, a width of 1920 is stored as 1560.
-                        regKey.SetValue("Left", Me.Left + 180)
-                        regKey.SetValue("Top", Me.Top + 180)
-                        regKey.SetValue("Width", Me.Width - 360)
-                        regKey.SetValue("Height", Me.Height - 360)
-                        regKey.SetValue("IsMaximized", True)
+                    ' Nothing is written for a minimized window, so the layout stored on the previous
+                    ' close stays in the registry.
+                    If Me.WindowState <> WindowState.Minimized Then
+                        If Me.WindowState = WindowState.Normal Then
+                            regKey.SetValue("IsMaximized", False)
+                            regKey.SetValue("Left", Me.Left)
+                            regKey.SetValue("Top", Me.Top)
+                            regKey.SetValue("Width", Me.Width)
+                            regKey.SetValue("Height", Me.Height)
+                        ElseIf Me.WindowState = WindowState.Maximized Then
+                            ' A maximized window stores an inset of 180 on every side, so the next
+                            ' restore opens smaller than the screen rather than full size. For
+                            ' example, a width of 1920 is stored as 1560.
+                            regKey.SetValue("Left", Me.Left + 180)
+                            regKey.SetValue("Top", Me.Top + 180)
+                            regKey.SetValue("Width", Me.Width - 360)
+                            regKey.SetValue("Height", Me.Height - 360)
+                            regKey.SetValue("IsMaximized", True)
+                        End If
                     End If
+
+                    regKey.SetValue("SortOrder_TabDents", RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
+
+                    ' Production and test settings use different value names, so both can live under
+                    ' the same registry key.
+                    If IsProduction Then
+                        regKey.SetValue("x509CertificateFriendlyName", PienSupportModule.X509CertificateFriendlyName)
+                        regKey.SetValue("pienSupportAddress_2021", PienSupportModule.URLPienSupportAddress)
+                        regKey.SetValue("OpenInSeparateWindow2", PienSupportModule.OpenInSeparateWindow)
+                    Else
+                        regKey.SetValue("x509CertificateFriendlyNameTest", PienSupportModule.X509CertificateFriendlyName)
+                        regKey.SetValue("pienSupportAddressTest_2021", PienSupportModule.URLPienSupportAddress)
+                        regKey.SetValue("OpenInSeparateWindowTest2", PienSupportModule.OpenInSeparateWindow)
+                    End If
+
                 End If
-
-                regKey.SetValue("SortOrder_TabDents", RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
-
-                ' Production and test settings use different value names, so both can live under
-                ' the same registry key.
-                If IsProduction Then
-                    regKey.SetValue("x509CertificateFriendlyName", PienSupportModule.X509CertificateFriendlyName)
-                    regKey.SetValue("pienSupportAddress_2021", PienSupportModule.URLPienSupportAddress)
-                    regKey.SetValue("OpenInSeparateWindow2", PienSupportModule.OpenInSeparateWindow)
-                Else
-                    regKey.SetValue("x509CertificateFriendlyNameTest", PienSupportModule.X509CertificateFriendlyName)
-                    regKey.SetValue("pienSupportAddressTest_2021", PienSupportModule.URLPienSupportAddress)
-                    regKey.SetValue("OpenInSeparateWindowTest2", PienSupportModule.OpenInSeparateWindow)
-                End If
-
-            End If
+            End Using
 
             'Close database---------------------------------------------------------------
             Try
@@ -107,7 +107,7 @@ Partial Public Class MainWindow
         'Loading Expand and Help-------------------------------
         cmdExpand.Visibility = Windows.Visibility.Visible
         cmdHelp.Visibility = Windows.Visibility.Visible
-        Mouse.OverrideCursor = Cursors.Arrow 'Back to default cursor
+        Mouse.OverrideCursor = Nothing 'Back to default cursor
         ' Both buttons stay disabled until the date checks enable them.
         RibbonTab_Tab_Start_Group_SelectDate_Select.IsEnabled = False
         RibbonTab_Tab_Start_Group_Policy_Policy.IsEnabled = False
@@ -135,6 +135,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub RibbonApplicationMenuMenuItem_Save_Click(sender As Object, e As RoutedEventArgs)
+        ' As with the ribbon button, each save writes its own Letters row.
+        Me.m_bPdfHasBeenSaved = False
         SetPdf("Save")
     End Sub
 

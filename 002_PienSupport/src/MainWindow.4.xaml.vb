@@ -154,7 +154,9 @@ Partial Public Class MainWindow
 
         Try
             ' Any missing key or value fails here and sends the lookup to the HTTP fallback below.
-            vTemp = CStr(Microsoft.Win32.Registry.CurrentUser.OpenSubKey(UserChoice, False).GetValue(ProgId))
+            Dim oUserChoiceKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(UserChoice, False)
+            vTemp = CStr(oUserChoiceKey.GetValue(ProgId))
+            oUserChoiceKey.Close()
             oKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(vTemp & BrowserOpenCommand, False)
             ' Example: "C:\Prog\B.exe" --single-argument %1 becomes c:\prog\b.exe
             ' --single-argument %1 after lower-casing and quote stripping, and the cut below keeps

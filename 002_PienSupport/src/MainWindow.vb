@@ -146,10 +146,10 @@ Partial Public Class MainWindow
             Dim lstRequest_Plannen As New List(Of Plan)
             Dim request_Plan As Plan = Nothing
             Dim iPlanId As Integer = 1
+            Dim reader As OleDbDataReader = Nothing
 
             Try
                 Dim i_iIndex As Integer
-                Dim reader As OleDbDataReader
 
                 lblStatusbar_CurrentStatus.Content = "Database openen... stap 2"
                 lblStatusbar_CurrentStatus.Content = "Database openen... stap 3"
@@ -159,9 +159,10 @@ Partial Public Class MainWindow
                 oCmd.Parameters.AddWithValue("@Patient_ID", CInt(Val(strPatientNr)))
                 lblStatusbar_CurrentStatus.Content = "Database openen... stap connectie"
 
-                ' On SQL Server the open is retried. Only an OleDbException counts toward the
-                ' limit; the loop ends after the fourth failed attempt. Each retry adds to
-                ' ErrorText, and the Finally block reports any non-empty ErrorText as a failure.
+                ' On SQL Server the open is retried after an OleDbException; the loop ends after
+                ' the fourth failed attempt, or at once after any other exception. Each retry adds
+                ' to ErrorText, a later successful open clears it, and the Finally block reports
+                ' any non-empty ErrorText as a failure.
                 If IsSQLServer Then
                     i_iIndex = 0
                     Do While True
@@ -173,6 +174,7 @@ Partial Public Class MainWindow
                             End If
                             ' The loop exits as soon as the connection reports Open.
                             If (oCmd.Connection.State And ConnectionState.Open) <> False Then
+                                ErrorText = String.Empty
                                 Exit Do
                             End If
                         Catch ex As OleDbException
@@ -190,6 +192,7 @@ Partial Public Class MainWindow
                             lblStatusbar_CurrentStatus.Content = "Database openen... stap connectie" & " - time out " & ts.ToString("hh':'mm':'ss") & ". " & "[retry " & i_iIndex.ToString.Trim & "]"
                         Catch ex As Exception
                             MsgBox("De TabDents database kan niet worden geopend." & Environment.NewLine & ex.Message, MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, "TabDents")
+                            Exit Do
                         End Try
                     Loop
                 Else
@@ -657,11 +660,11 @@ Partial Public Class MainWindow
                                 If strCodePlan.Trim.Length > 2 Then
 
                                     ' Rows with "00" in the second and third characters, other
-                                    ' than the listed C, P, J and K codes, are not sent as
+                                    ' than Q codes and the listed C, P, J and K codes, are not sent as
                                     ' treatments. Their code is rebuilt and their Techniek amount
                                     ' is buffered in the arrays, so a later treatment row with the
                                     ' same code can take it as material costs.
-                                    If strCodePlan.Substring(1, 2) = "00" And strCodePlan.Substring(1, 1) <> "Q" _
+                                    If strCodePlan.Substring(1, 2) = "00" And strCodePlan.Substring(0, 1) <> "Q" _
                                     And strCodePlan.Trim <> "C001" And strCodePlan.Trim <> "C002" And strCodePlan.Trim <> "C003" _
                                     And strCodePlan.Trim <> "P001" And strCodePlan.Trim <> "P002" And strCodePlan.Trim <> "P003" And strCodePlan.Trim <> "P004" _
                                     And strCodePlan.Trim <> "J001" And strCodePlan.Trim <> "J002" And strCodePlan.Trim <> "K001" And strCodePlan.Trim <> "K002" And strCodePlan.Trim <> "K003" Then
@@ -823,8 +826,12 @@ Partial Public Class MainWindow
 
                     Catch ex As OleDbException
                         lblStatusbar_CurrentStatus.Content = "De TabDents database kan niet worden geopend voor plannen."
+                        ErrorText &= " "
                     Catch ex As Exception
                         MsgBox("De TabDents database kan niet worden geopend." & Environment.NewLine & ex.Message, MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, "TabDents")
+                    Finally
+                        ' Closed on every path, so the shared connection can run the next command.
+                        If reader IsNot Nothing Then reader.Close()
                     End Try
 
                     ' toon jaarplan
@@ -876,9 +883,9 @@ Partial Public Class MainWindow
                                     End If
                                 End If
                             End If
-                            ' The policy page flag follows PolicyOnly only when plans exist. With
-                            ' no plans it stays True from above.
-                            m_bIsPolicyShowing = PolicyOnly
+                            ' The policy page flag follows whether the policy page is asked for:
+                            ' by PolicyOnly, or because no plan was formed.
+                            m_bIsPolicyShowing = blnGoToPolicyPage
                         End If
 
                         blnIsTabDents = CBool(RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
@@ -1024,8 +1031,8 @@ Partial Public Class MainWindow
                         MsgBox("ResetData_Patient ShowPien fout:" & Environment.NewLine & Environment.NewLine & ex.Message, MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, "TabDents")
                     Finally
                         ' The wait cursor is set only in the SQL Server retry loop. Both Finally
-                        ' blocks restore the arrow.
-                        Mouse.OverrideCursor = System.Windows.Input.Cursors.Arrow
+                        ' blocks clear the override, so each control shows its own cursor again.
+                        Mouse.OverrideCursor = Nothing
                     End Try
                 Else
                     lblLoading.Content = "Patiëntgegevens opvragen... niet geslaagd." & Environment.NewLine & "Klik op 'Website verversen'."
@@ -1043,7 +1050,7 @@ Partial Public Class MainWindow
                 ProgressBar.IsIndeterminate = False
                 Dim ts As TimeSpan = DateTime.Now - StartTime
                 ' ErrorText is set by retries, and with a single space when no patient row was
-                ' read or the connection was not open.
+                ' read, the connection was not open or the treatments could not be read.
                 If (ErrorText <> String.Empty) Then
                     lblLoading.Content = "Patiëntgegevens opvragen... niet geslaagd." & Environment.NewLine & "Klik op 'Website verversen' voor een volgende poging."
                     lblStatusbar_CurrentStatus.Content = "Controleer de toegangsrechten op de database server. De database is niet verbonden in " & ts.ToString("hh':'mm':'ss") & "."
@@ -1053,7 +1060,8 @@ Partial Public Class MainWindow
                     lblStatusbar_CurrentStatus.Content = "Gereed"
                     lblStatusbar_CurrentStatus.Foreground = New SolidColorBrush(Colors.Black)
                 End If
-                Mouse.OverrideCursor = System.Windows.Input.Cursors.Arrow
+                If reader IsNot Nothing Then reader.Close()
+                Mouse.OverrideCursor = Nothing
             End Try
         End If
     End Function

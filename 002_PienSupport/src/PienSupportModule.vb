@@ -238,7 +238,7 @@ Module PienSupportModule
             End If
 
             If lCountSurfaces \ 10000 = 8 Then
-                strResult = " CU" & strResult
+                strResult = "CU" & strResult
             ElseIf lCountSurfaces \ 10000 Mod 10 = 9 Then
                 strResult = "CV" & strResult
             Else
@@ -342,7 +342,7 @@ Module PienSupportModule
             End If
         End If
         Try
-            If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "StartUp").GetValue("DatabaseNameAndDirectory") IsNot Nothing Then
+            If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "StartUp")?.GetValue("DatabaseNameAndDirectory") IsNot Nothing Then
                 If InStr(My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "Startup").GetValue("DatabaseNameAndDirectory").ToString, ".accdb") Then
                     'ACCESS
                     m_strConnection = "Provider=Microsoft.ACE.OLEDB.12.0;User Id=admin;Password=;Data Source=" & My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "Startup").GetValue("DatabaseNameAndDirectory").ToString
@@ -751,7 +751,7 @@ Module PienSupportModule
                 X509CertificateFriendlyName = certificate.FriendlyName
                 Dim software As Software = GetSoftware()
                 Dim strResponse As String = service.GetResponseJSON(pienRequest.ToJSONString(bOnlyPolicy, SortOrderMeldaVik), software)
-                If strResponse IsNot Nothing Then
+                If Not strResponse.StartsWith("MeldaVik error") Then
                     'open MeldaVik web browser
                     Dim myProcess As New Process()
                     Dim browser = GetDefaultBrowser()
@@ -761,7 +761,7 @@ Module PienSupportModule
                     myProcess.Start()
                     Return strResponse
                 Else
-                    Dim strMessge As String = strHtmlReceived.Substring(15).Trim() & Environment.NewLine & Environment.NewLine & "De Pien Support WebApp service geeft aan dat er interne fouten zijn opgetreden. Neem contact op met Pien Support."
+                    Dim strMessge As String = strResponse.Substring(15).Trim() & Environment.NewLine & Environment.NewLine & "De Pien Support WebApp service geeft aan dat er interne fouten zijn opgetreden. Neem contact op met Pien Support."
                     MsgBox(strMessge, MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")
                     Return Nothing
                 End If
@@ -774,10 +774,10 @@ Module PienSupportModule
     End Function
 
     Private Function extractUrlFromWebappInitPage(ByVal htmlWebappInit As String) As String
-        If (InStr(htmlWebappInit, "redirector").ToString().Length = 0) Then
+        If (InStr(htmlWebappInit, "redirector") = 0) Then
             Return ""
         End If
-        If (InStr(htmlWebappInit, "content").ToString().Length = 0) Then
+        If (InStr(htmlWebappInit, "content") = 0) Then
             Return ""
         End If
 

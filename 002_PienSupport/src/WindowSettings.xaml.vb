@@ -4,8 +4,8 @@ Imports System.Windows
 Imports System.Windows.Controls
 
 ''' <summary>
-''' The m_str fields keep the values seen at load. Reset is compared against them, and a failed test
-''' restores them.
+''' The m_str fields keep the values seen at load, and Reset is compared against them. A failed test
+''' restores the values in force before it.
 ''' </summary>
 Public Class WindowSettings
     Dim m_strURLPienSupportAddress As String
@@ -51,6 +51,8 @@ Public Class WindowSettings
                     End If
                 Case 2
                     'Cancel
+                    ' Closes without saving, and Closing does not ask a second time.
+                    _IsDirty = False
             End Select
         End If
 
@@ -94,6 +96,8 @@ Public Class WindowSettings
         'Slechts één keer doorgelopen
         Do
             Dim blnReturn = True
+            Dim strOldURLPienSupportAddress As String = URLPienSupportAddress
+            Dim strOldx509CertificateFriendlyName As String = X509CertificateFriendlyName
 
             ' The values are assigned before ShowPien runs. A non-empty result counts as a failed
             ' test.
@@ -103,10 +107,10 @@ Public Class WindowSettings
             'Testen op bereikbaarheid
             If ShowPien(True, True) <> "" Then
                 'Oude waarden herstellen
-                URLPienSupportAddress = m_strURLPienSupportAddress
-                ' Restores the load-time values, not those of an earlier successful save in this
-                ' window.
-                X509CertificateFriendlyName = m_strx509CertificateFriendlyName
+                URLPienSupportAddress = strOldURLPienSupportAddress
+                ' Restores the values in force before this test, so an earlier successful save in
+                ' this window is kept.
+                X509CertificateFriendlyName = strOldx509CertificateFriendlyName
                 MsgBox("De ingevoerde waarde(n) zijn niet correct." & System.Environment.NewLine & System.Environment.NewLine & _
                        "Let op het exact juiste gebruik van hoofd- en kleine letters!" & System.Environment.NewLine & System.Environment.NewLine & _
                        "Klik op 'Herstellen' om de oude waarde over te nemen of voer een andere waarde in.", MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")

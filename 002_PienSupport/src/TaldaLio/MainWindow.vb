@@ -59,7 +59,7 @@ Partial Public Class MainWindow
         ElseIf method = "WebApp" Then
             lblStatusbar_CurrentStatus.Content = "Web applicatie starten..." & status
         Else
-            lblStatusbar_CurrentStatus.Content = "Afdrukken van de Pdf..." + " gereed" & status
+            lblStatusbar_CurrentStatus.Content = "Afdrukken van de Pdf..." & status
         End If
 
 
