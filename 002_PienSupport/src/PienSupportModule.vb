@@ -740,7 +740,6 @@ Module PienSupportModule
 
     Friend Function ShowWebApp(bOnlyPolicy As Boolean, SortOrderMeldaVik As Boolean) As String
         ShowWebApp = Nothing
-        Dim strHtmlReceived As String = String.Empty
         Try
             Dim strURLPienSupportAddress As String = URLPienSupportWebAppAddress
             Dim pienRequest As PienRequest = GetPienRequest()
