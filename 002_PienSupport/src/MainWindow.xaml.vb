@@ -4,6 +4,20 @@ Imports System.Data.SqlClient
 Imports System.Windows
 Imports System.Windows.Controls.Primitives
 Imports Microsoft.Win32
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Ribbon
+Imports System.Windows.Threading
+Imports TabDents.PienSupport
+Imports Microsoft.Office.Interop
+Imports System.Printing
+Imports System.Security.Cryptography
+Imports System.Drawing
+Imports System.Windows.Media.Animation
+Imports Word = Microsoft.Office.Interop.Word
+Imports TabDents.PienSupport.PDF
+Imports System.Net.Mail
+Imports PienSupport.ModuleSelenium
+Imports WpfScreenHelper
 
 Partial Public Class MainWindow
     Inherits System.Windows.Window
