@@ -61,25 +61,25 @@ Public Class PienRequest
     ''' </summary>
     Public Function ToJSONString(bOnlyPolicy As Boolean, SortOrderMeldaVik As Boolean) As String
         Dim bResult As New StringBuilder
-        Dim sQuestion As String = Chr(34)
+        Dim sQuote As String = Chr(34)
         Dim bFirst As Boolean = False
 
         Dim sStep As String = "   "
 
         With bResult
             .AppendLine("{")
-            .AppendLine(sStep & sQuestion & "requestId" & sQuestion & ":" & sQuestion & "12345" & sQuestion & ",")
-            .AppendLine(sStep & sQuestion & "requestOptions" & sQuestion & ":{")
-            .AppendLine(sStep & sStep & sStep & sQuestion & "showDateHeader" & sQuestion & ":true,")
-            .AppendLine(sStep & sStep & sStep & sQuestion & "orderTreatments" & sQuestion & ":" & sQuestion & "DESCENDING" & sQuestion)
+            .AppendLine(sStep & sQuote & "requestId" & sQuote & ":" & sQuote & "12345" & sQuote & ",")
+            .AppendLine(sStep & sQuote & "requestOptions" & sQuote & ":{")
+            .AppendLine(sStep & sStep & sStep & sQuote & "showDateHeader" & sQuote & ":true,")
+            .AppendLine(sStep & sStep & sStep & sQuote & "orderTreatments" & sQuote & ":" & sQuote & "DESCENDING" & sQuote)
             .AppendLine(sStep & sStep & "},")
-            .AppendLine(sStep & sQuestion & "treatmentPlan" & sQuestion & ":{")
+            .AppendLine(sStep & sQuote & "treatmentPlan" & sQuote & ":{")
             If Me.Patient IsNot Nothing Then
-                .AppendLine(sStep & sStep & sQuestion & "patient" & sQuestion & ":{")
+                .AppendLine(sStep & sStep & sQuote & "patient" & sQuote & ":{")
                 ' The year is not zero-padded, but month and day are. For example, 5 March 1985
                 ' gives "1985-03-05".
-                .AppendLine(sStep & sStep & sStep & sQuestion & "birthDate" & sQuestion & ":" & sQuestion & Me.Patient.GeboorteDatum.Year & "-" & Format(Me.Patient.GeboorteDatum.Month, "00") & "-" & Format(Me.Patient.GeboorteDatum.Day, "00") & sQuestion & ",")
-                .AppendLine(sStep & sStep & sStep & sQuestion & "reference" & sQuestion & ":" & sQuestion & Me.Patient.Nummer & sQuestion)
+                .AppendLine(sStep & sStep & sStep & sQuote & "birthDate" & sQuote & ":" & sQuote & Me.Patient.GeboorteDatum.Year & "-" & Format(Me.Patient.GeboorteDatum.Month, "00") & "-" & Format(Me.Patient.GeboorteDatum.Day, "00") & sQuote & ",")
+                .AppendLine(sStep & sStep & sStep & sQuote & "reference" & sQuote & ":" & sQuote & Me.Patient.Nummer & sQuote)
                 ' The trailing comma is valid because a transactions key is always written after
                 ' this block.
                 .AppendLine(sStep & sStep & "},")
@@ -89,7 +89,7 @@ Public Class PienRequest
             ' Verzekeringen must not be Nothing here, because unlike Plannen it is not checked. An
             ' empty list leaves the insurances key out entirely.
             If Me.Verzekeringen.Count > 0 Then
-                .AppendLine(sStep & sStep & sQuestion & "insurances" & sQuestion & ":[")
+                .AppendLine(sStep & sStep & sQuote & "insurances" & sQuote & ":[")
                 bFirst = False
                 For Each Verzekering As Verzekering In Me.Verzekeringen
                     ' bFirst closes the previous object before the next one is opened, so the last
@@ -98,12 +98,12 @@ Public Class PienRequest
                         .AppendLine(sStep & sStep & sStep & "},")
                     End If
                     .AppendLine(sStep & sStep & sStep & "{")
-                    .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "packageIdentifier" & sQuestion & ":{")
-                    .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuestion & "uzovi" & sQuestion & ":" & sQuestion & Verzekering.Uzovi & sQuestion & ",")
-                    .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuestion & "packageCode" & sQuestion & ":" & sQuestion & Verzekering.PakketCode & sQuestion)
+                    .AppendLine(sStep & sStep & sStep & sStep & sQuote & "packageIdentifier" & sQuote & ":{")
+                    .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuote & "uzovi" & sQuote & ":" & sQuote & Verzekering.Uzovi & sQuote & ",")
+                    .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuote & "packageCode" & sQuote & ":" & sQuote & Verzekering.PakketCode & sQuote)
                     .AppendLine(sStep & sStep & sStep & sStep & "},")
-                    .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "startDate" & sQuestion & ":" & sQuestion & Verzekering.StartDatum.Year & "-" & Format(Verzekering.StartDatum.Month, "00") & "-" & Format(Verzekering.StartDatum.Day, "00") & sQuestion & ",")
-                    .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "endDate" & sQuestion & ":" & sQuestion & Verzekering.EindDatum.Year & "-" & Format(Verzekering.EindDatum.Month, "00") & "-" & Format(Verzekering.EindDatum.Day, "00") & sQuestion)
+                    .AppendLine(sStep & sStep & sStep & sStep & sQuote & "startDate" & sQuote & ":" & sQuote & Verzekering.StartDatum.Year & "-" & Format(Verzekering.StartDatum.Month, "00") & "-" & Format(Verzekering.StartDatum.Day, "00") & sQuote & ",")
+                    .AppendLine(sStep & sStep & sStep & sStep & sQuote & "endDate" & sQuote & ":" & sQuote & Verzekering.EindDatum.Year & "-" & Format(Verzekering.EindDatum.Month, "00") & "-" & Format(Verzekering.EindDatum.Day, "00") & sQuote)
                     bFirst = True
                 Next
                 If bFirst Then .AppendLine(sStep & sStep & sStep & "}")
@@ -113,14 +113,14 @@ Public Class PienRequest
             End If
 
             If bOnlyPolicy Then
-                .AppendLine(sStep & sStep & sQuestion & "transactions" & sQuestion & ":[]")
+                .AppendLine(sStep & sStep & sQuote & "transactions" & sQuote & ":[]")
             Else
 
                 ' The treatments of all plans go into one flat transactions array. A plan adds no
                 ' object of its own.
                 If Me.Plannen IsNot Nothing Then
                     If Me.Plannen.Count > 0 Then
-                        .AppendLine(sStep & sStep & sQuestion & "transactions" & sQuestion & ":[")
+                        .AppendLine(sStep & sStep & sQuote & "transactions" & sQuote & ":[")
                         bFirst = False
                         For Each Plan As Plan In Me.Plannen
                             If bFirst Then
@@ -136,10 +136,10 @@ Public Class PienRequest
                         If bFirst Then .AppendLine(sStep & sStep & sStep & "}")
                         .AppendLine(sStep & sStep & "]")
                     Else
-                        .AppendLine(sStep & sStep & sQuestion & "transactions" & sQuestion & ":[]")
+                        .AppendLine(sStep & sStep & sQuote & "transactions" & sQuote & ":[]")
                     End If
                 Else
-                    .AppendLine(sStep & sStep & sQuestion & "transactions" & sQuestion & ":[]")
+                    .AppendLine(sStep & sStep & sQuote & "transactions" & sQuote & ":[]")
                 End If
 
             End If

@@ -311,8 +311,7 @@ Public Module PienSupportModule
         }
     End Function
     Public Function CurrentSoftwareTitle() As String
-        Dim strResult As String = "MeldaVik"
-        Return strResult
+        Return "MeldaVik"
     End Function
     ''' <summary>
     ''' Each listed character becomes a space, dots included, so a name passed with its extension
@@ -359,7 +358,7 @@ Public Module PienSupportModule
     ''' </summary>
     Public Function GetDefaultBrowser() As String
         Dim browser As String = String.Empty
-        Dim stringbrowser As String = """"
+        Dim quote As String = """"
         Dim key As RegistryKey = Nothing
         Try
             Dim userchoiceKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\.htm\UserChoice", False)
@@ -367,7 +366,7 @@ Public Module PienSupportModule
             userchoiceKey.Close()
             key = Registry.ClassesRoot.OpenSubKey(userchoiceSTR & "\shell\open\command", False)
             ' Trim the quotation marks.
-            browser = key.GetValue(Nothing).ToString.ToLower.Replace(stringbrowser & "", "")
+            browser = key.GetValue(Nothing).ToString.ToLower.Replace(quote, "")
 
             ' Make sure that browser ends with ".exe" and cut all letters after it.
             If Not browser.EndsWith("exe") Then
@@ -375,12 +374,12 @@ Public Module PienSupportModule
                 browser = browser.Substring(0, browser.LastIndexOf(".exe") + 4)
             End If
         Catch ex As Exception
-            Dim mydllbrowser As String = String.Format("ERROR: An exception of type: {0} occurred in method: {1} in the following module: {2}",
+            Dim browserError As String = String.Format("ERROR: An exception of type: {0} occurred in method: {1} in the following module: {2}",
                             ex.GetType, ex.TargetSite, "GetDefaultBrowser")
             Try
                 key = My.Computer.Registry.ClassesRoot.OpenSubKey("HTTP\shell\open\command", False)
                 ' Trim the quotation marks.
-                browser = key.GetValue(Nothing).ToString.ToLower.Replace(stringbrowser, "")
+                browser = key.GetValue(Nothing).ToString.ToLower.Replace(quote, "")
 
                 ' Make sure that browser ends with ".exe" and cut all letters after it.
                 If Not browser.EndsWith("exe") Then
@@ -389,7 +388,7 @@ Public Module PienSupportModule
                 End If
             Catch exHTTP As Exception
                 ' If any exception occurs, we must give a default value to the string :)
-                browser = mydllbrowser
+                browser = browserError
             End Try
         Finally
             If key IsNot Nothing Then
@@ -414,15 +413,14 @@ Public Module PienSupportModule
             ' Set to "" and not left Nothing: the serializer below drops only null members, so an
             ' empty webhook_url is still sent.
             zorgSomRequestArgs.webhook_url = ""
-            Dim token As String = ZorgSomToken
-            If String.IsNullOrWhiteSpace(token) Then
+            If String.IsNullOrWhiteSpace(ZorgSomToken) Then
                 Return (String.Join(Environment.NewLine, {"Error", "Het token ontbreekt of is ongeldig.", "", "Het ZorgSom-token wordt in MeldaVik ingevoerd bij de eigenschappen van de praktijk.", "Log in bij ZorgSom met de gebruikersnaam en het wachtwoord.", "Klik op 'Inbox' en vervolgens op 'Uw token staat klaar'.", "Kopieer daarna het token door dit te selecteren en vervolgens CTRL+C te gebruiken of via de rechtermuisknop.", "", "", "Zie ook: linksboven de knop 'Menu' en daarna het menu-item 'Document over ZorgSom'."}))
             End If
             Dim jsonText As String = JsonConvert.SerializeObject(zorgSomRequestArgs, Formatting.None, New JsonSerializerSettings() With {.NullValueHandling = NullValueHandling.Ignore})
             updateStatus.Invoke("ZorgSom: berekening starten...")
             ZorgSomModule.StartBerekening(updateStatus)
             Using client As New Net.Http.HttpClient()
-                client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", token)
+                client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", ZorgSomToken)
                 Dim content As New Net.Http.StringContent(jsonText, Encoding.UTF8, "application/json")
                 Dim response As Net.Http.HttpResponseMessage = Await client.PostAsync(ZorgSom_URLAddress & "/update_patient", content)
                 Dim httpResult As String = Await response.Content.ReadAsStringAsync()

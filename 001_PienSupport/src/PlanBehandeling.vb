@@ -179,50 +179,50 @@ Public Class PlanBehandeling
     Public Function ToJSONString() As String
 
         Dim bResult As New StringBuilder
-        Dim sQuestion As String = Chr(34)
+        Dim sQuote As String = Chr(34)
         Dim sStep As String = "   "
 
         With bResult
             .AppendLine(sStep & sStep & sStep & "{")
             ' Uses the same date format as the rest of the request: the year is not padded, while
             ' month and day always have two digits.
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "date" & sQuestion & ":" & sQuestion & Me.TreatmentDate.Year & "-" & Format(Me.TreatmentDate.Month, "00") & "-" & Format(Me.TreatmentDate.Day, "00") & sQuestion & ",")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "done" & sQuestion & ": " & If(Me.IsDone, "true", "false") & ",")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "accident" & sQuestion & ": " & If(Me.Accident, "true", "false") & ",")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "authorized" & sQuestion & ": " & If(Me.Machtiging, "true", "false") & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "date" & sQuote & ":" & sQuote & Me.TreatmentDate.Year & "-" & Format(Me.TreatmentDate.Month, "00") & "-" & Format(Me.TreatmentDate.Day, "00") & sQuote & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "done" & sQuote & ": " & If(Me.IsDone, "true", "false") & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "accident" & sQuote & ": " & If(Me.Accident, "true", "false") & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "authorized" & sQuote & ": " & If(Me.Machtiging, "true", "false") & ",")
             ' In Visual Basic a Nothing string compares equal to "", so both an empty and an unset
             ' Element give null.
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "elementNumber" & sQuestion & ":" & If(Me.Element = "", "null", sQuestion & Me.Element & sQuestion) & ",")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "partOfPlan" & sQuestion & ":" & If(Me.PartOfPlan = "", "null", sQuestion & Me.PartOfPlan & sQuestion) & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "elementNumber" & sQuote & ":" & If(Me.Element = "", "null", sQuote & Me.Element & sQuote) & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "partOfPlan" & sQuote & ":" & If(Me.PartOfPlan = "", "null", sQuote & Me.PartOfPlan & sQuote) & ",")
             ' Kaak is written as a bare number, not as a quoted string.
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "jawType" & sQuestion & ":" & Me.Kaak & ",")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "product" & sQuestion & ": {")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "jawType" & sQuote & ":" & Me.Kaak & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "product" & sQuote & ": {")
             ' careType is the same fixed "MZ" for every treatment.
-            .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuestion & "careType" & sQuestion & ":" & sQuestion & "MZ" & sQuestion & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuote & "careType" & sQuote & ":" & sQuote & "MZ" & sQuote & ",")
             ' Code must be set before this is called, because ToString on Nothing throws.
-            .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuestion & "productCode" & sQuestion & ":" & sQuestion & Me.Code.ToString & sQuestion)
+            .AppendLine(sStep & sStep & sStep & sStep & sStep & sQuote & "productCode" & sQuote & ":" & sQuote & Me.Code.ToString & sQuote)
             .AppendLine(sStep & sStep & sStep & sStep & "},")
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "quantity" & sQuestion & ":" & Me.Keren & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "quantity" & sQuote & ":" & Me.Keren & ",")
             ' Honorarium is written even when it is 0. Only the three cost fields below turn 0
             ' into null.
-            .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "unitPrice" & sQuestion & ":" & Me.Honorarium & ",")
+            .AppendLine(sStep & sStep & sStep & sStep & sQuote & "unitPrice" & sQuote & ":" & Me.Honorarium & ",")
             ' A cost of 0 is treated the same as no cost, and both are written as null.
             If Me.LaboratoryCosts = 0 Then
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "laboratoryCosts" & sQuestion & ":null,")
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "laboratoryCosts" & sQuote & ":null,")
             Else
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "laboratoryCosts" & sQuestion & ":" & Me.LaboratoryCosts & ",")
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "laboratoryCosts" & sQuote & ":" & Me.LaboratoryCosts & ",")
             End If
             If Me.MaterialCosts = 0 Then
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "materialCosts" & sQuestion & ":null,")
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "materialCosts" & sQuote & ":null,")
             Else
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "materialCosts" & sQuestion & ":" & Me.MaterialCosts & ",")
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "materialCosts" & sQuote & ":" & Me.MaterialCosts & ",")
             End If
             If Me.TechnicalCosts = 0 Then
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "technicalCosts" & sQuestion & ":null")
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "technicalCosts" & sQuote & ":null")
             Else
                 ' This is the last field, so it has no comma, and the object stays open for the
                 ' caller to close.
-                .AppendLine(sStep & sStep & sStep & sStep & sQuestion & "technicalCosts" & sQuestion & ":" & Me.TechnicalCosts)
+                .AppendLine(sStep & sStep & sStep & sStep & sQuote & "technicalCosts" & sQuote & ":" & Me.TechnicalCosts)
             End If
         End With
 

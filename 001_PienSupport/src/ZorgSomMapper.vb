@@ -7,18 +7,15 @@ Public Module ZorgSomMapper
     Public Function BuildZorgSomRequest(onlyPolicy As Boolean, sortOrderMeldaVik As Boolean) As ZorgSomUpdatePatientDto
         Dim dto As New ZorgSomUpdatePatientDto
         Try
-            Dim p = CurrentPatient
-            dto.patient = MapPatient(p)
+            dto.patient = MapPatient(CurrentPatient)
 
             ' on charge les infos pakket
-            Dim pakketten = CurrentVerzekeringen
-            dto.pakketcodes = MapPakketten(pakketten)
+            dto.pakketcodes = MapPakketten(CurrentVerzekeringen)
 
             ' On récupère les infos du plan
-            Dim plannen = CurrentPlannen
             ' Open treatments go to plans and done ones to history. Both read the same
             ' CurrentPlannen, so each treatment lands in exactly one of the two.
-            dto.plans = MapPlannen(plannen, sortOrderMeldaVik)
+            dto.plans = MapPlannen(CurrentPlannen, sortOrderMeldaVik)
 
             ' on charge l'historique
             dto.history = MapHistory(CurrentPlannen, sortOrderMeldaVik)

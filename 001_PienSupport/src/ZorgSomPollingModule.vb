@@ -18,11 +18,11 @@ Public Module ZorgSomPollingModule
         Public Property data As List(Of ZorgSomPollingItem)
     End Class
 
-    Public Async Function StartPollingAsync(pollingUrl As String, jwt As String, m_strCurrentPath As String, patientNr As String) As Task(Of String)
-        Return Await PollZorgSomAsync(pollingUrl, jwt, m_strCurrentPath, patientNr)
+    Public Async Function StartPollingAsync(pollingUrl As String, jwt As String, currentPath As String, patientNr As String) As Task(Of String)
+        Return Await PollZorgSomAsync(pollingUrl, jwt, currentPath, patientNr)
     End Function
 
-    Private Async Function PollZorgSomAsync(pollingUrl As String, jwt As String, m_strCurrentPath As String, patientNr As String) As Task(Of String)
+    Private Async Function PollZorgSomAsync(pollingUrl As String, jwt As String, currentPath As String, patientNr As String) As Task(Of String)
         ' The PDF is named after the patient that was current when polling started, even when
         ' another patient is chosen while it runs.
         Dim patient As Patient = CurrentPatient
@@ -85,8 +85,7 @@ Public Module ZorgSomPollingModule
             fileDirectoryName += "-"
             fileDirectoryName += Format(Today.Day, "00")
 
-            Dim directoryInfo As System.IO.DirectoryInfo = Nothing
-            directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath)
+            Dim directoryInfo As System.IO.DirectoryInfo = System.IO.Directory.CreateDirectory(currentPath)
 
             Dim teller = 0
             Dim fileName As String = String.Empty
@@ -95,13 +94,13 @@ Public Module ZorgSomPollingModule
             ' Dir returns an empty string when no file matches, so each loop stops at the first
             ' unused number. Only the inner loops raise teller, so the first name ends in _1.
             Do
-                ' Paths are joined without a separator, so m_strCurrentPath must end with one.
+                ' Paths are joined without a separator, so currentPath must end with one.
                 fileName = directoryInfo.FullName & fileDirectoryName & "_" & teller.ToString & fileExtension
-                directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath)
+                directoryInfo = System.IO.Directory.CreateDirectory(currentPath)
                 ' niet onder 0 kopen gemengd
 
-                If Dir(m_strCurrentPath & "\0", FileAttribute.Directory) <> "" Then
-                    directoryInfo = System.IO.Directory.CreateDirectory(m_strCurrentPath & patientNr & "\")
+                If Dir(currentPath & "\0", FileAttribute.Directory) <> "" Then
+                    directoryInfo = System.IO.Directory.CreateDirectory(currentPath & patientNr & "\")
                     ' mag niet onder 0 kopen gemengd
 
                     Do
@@ -111,7 +110,7 @@ Public Module ZorgSomPollingModule
                 Else
                     ' Otherwise an existing patient folder is used, or the base folder if there is
                     ' none.
-                    If Dir(m_strCurrentPath & "\" & patientNr, FileAttribute.Directory) <> "" Then      ' kijken of we al onder de patientenmap kopen
+                    If Dir(currentPath & "\" & patientNr, FileAttribute.Directory) <> "" Then      ' kijken of we al onder de patientenmap kopen
                         Do
                             teller += 1
                             fileName = directoryInfo.FullName & patientNr & "\" & fileDirectoryName & "_" & teller.ToString & fileExtension              ' we slaan het dus in de patientenmap op
