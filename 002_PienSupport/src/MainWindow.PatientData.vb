@@ -100,28 +100,28 @@ Partial Public Class MainWindow
             sSql_Patient &= "WHERE Patient_ID = "
             sSql_Patient &= "?"
             StartTime = DateTime.Now
-            Dim strPatientPage_PlacePreFix() As String = Nothing
+            Dim strPatientPage_Code() As String = Nothing
 
             ' hulpvariabelen
-            Dim strPatientPage_Description() As String = Nothing
+            Dim strPatientPage_Voorloopcode() As String = Nothing
             Dim strPatientPage_Element() As String = Nothing
-            Dim strPatientPage_Honorarium() As Double = Nothing
-            Dim strPatientPage_TariffPrivateID() As Integer = Nothing
+            Dim dubPatientPage_Techniek() As Double = Nothing
+            Dim intPatientPage_TariffPrivateID() As Integer = Nothing
             Dim iPatientPage_KerenOrElementSurfaces() As Integer = Nothing
-            Dim strPatientPage_ItemID() As Integer = Nothing
+            Dim intPatientPage_ItemID() As Integer = Nothing
             Dim i_Kaak() As Integer = Nothing
-            Dim strPatientPage_Machtiging() As Boolean = Nothing
+            Dim blnPatientPage_Machtiging() As Boolean = Nothing
             Dim strPatientPage_AGB() As String = Nothing
             Dim strPhoto_Enface As String = String.Empty
             Dim strPhoto_Gender As String = String.Empty
-            Dim bIsLeeftijdMinder65 As Boolean = False
+            Dim bIsLeeftijdMinder18 As Boolean = False
 
             ' patient
             lblLoading.Content = "Patiëntgegevens opvragen..."
             lblStatusbar_CurrentStatus.Content = "Database openen... stap 1"
             ProgressBar.Visibility = System.Windows.Visibility.Visible
             ProgressBar.IsIndeterminate = True
-            ProgressBar.Width = "150"
+            ProgressBar.Width = 150
 
             Dim ErrorText As String
             ErrorText = String.Empty
@@ -208,7 +208,7 @@ Partial Public Class MainWindow
                     reader = oCmd.ExecuteReader(CommandBehavior.Default)
                     Dim strLine As String = String.Empty
                     Dim strLineNaam As String = String.Empty
-                    Dim strTemp As String = String.Empty
+                    Dim strRemarksCOV As String = String.Empty
                     Do While reader.Read()
                         lblStatusbar_CurrentStatus.Content = "Database openen... stap 6"
                         ' The digits fill the pattern from the right. 1234567 gives "(12) 3456-7",
@@ -267,9 +267,9 @@ Partial Public Class MainWindow
                         strLine &= Environment.NewLine
                         ' 6570 days is 18 × 365. Leap days are not counted, so the flag turns
                         ' False a few days before the 18th birthday.
-                        bIsLeeftijdMinder65 = (DateDiff("d", reader.Item("BirthDate"), Date.Now) < 6570)
-                        strTemp = reader.Item("RemarksCOV").ToString.Trim
-                        Dim strKnownUntil As String = String.Empty
+                        bIsLeeftijdMinder18 = (DateDiff("d", reader.Item("BirthDate"), Date.Now) < 6570)
+                        strRemarksCOV = reader.Item("RemarksCOV").ToString.Trim
+                        Dim strInsuranceLine As String = String.Empty
                         Dim strPakket As String = String.Empty
                         Dim strLabelCode As String = String.Empty
                         Dim strVerzekerdenummer As String = String.Empty
@@ -279,26 +279,26 @@ Partial Public Class MainWindow
                         ' "PEILDATUM:" is 10 characters. j + 11 also skips one separator, then the
                         ' next 10 characters are taken as the date. Substring throws if fewer than
                         ' 10 remain, which ends in the outer "fout 2" handler.
-                        j = strTemp.ToUpper().IndexOf("PEILDATUM:")
+                        j = strRemarksCOV.ToUpper().IndexOf("PEILDATUM:")
                         If j > -1 Then
                             ' heeft een peildatum verzekeringsrecht
                             strLine &= "Laatste peildatum verzekeringsrecht: "
-                            strLine &= strTemp.Substring(j + 11, 10)
-                            lblCOVCheck.Text = " Laatste peildatum verzekeringsrecht: " & strTemp.Substring(j + 11, 10)
+                            strLine &= strRemarksCOV.Substring(j + 11, 10)
+                            lblCOVCheck.Text = " Laatste peildatum verzekeringsrecht: " & strRemarksCOV.Substring(j + 11, 10)
                             Dim lstRequest_Verzekeringen As New List(Of Verzekering)
                             ' zoek verzekeringen in peildatum verzekeringsrecht (REMARKSCOV)
                             Dim strKnownInsuranceList() As String
-                            strKnownInsuranceList = strTemp.Split(Environment.NewLine)
+                            strKnownInsuranceList = strRemarksCOV.Split(Environment.NewLine)
                             For i = 1 To UBound(strKnownInsuranceList)
-                                strKnownUntil = strKnownInsuranceList(i).Trim()
+                                strInsuranceLine = strKnownInsuranceList(i).Trim()
                                 strLabelCode = " "
                                 ' "labelcode:" is 10 characters. The label runs up to the first
                                 ' "(", less the character just before it. Without a "(" the label
                                 ' becomes a blank.
-                                j = strKnownUntil.ToLower.IndexOf("labelcode:")
+                                j = strInsuranceLine.ToLower.IndexOf("labelcode:")
                                 If j > -1 Then
                                     j += 10
-                                    strLabelCode = strKnownUntil.Substring(j).Trim
+                                    strLabelCode = strInsuranceLine.Substring(j).Trim
                                     j = strLabelCode.ToUpper.IndexOf("(")
                                     If j > -1 Then
                                         strLabelCode = strLabelCode.Substring(0, j - 1).Trim
@@ -308,11 +308,11 @@ Partial Public Class MainWindow
                                 Else
                                     ' Without a "labelcode:" marker, the text between the first
                                     ' "(" and the first ")" is used as the label.
-                                    j = strKnownUntil.ToUpper.IndexOf("(")
+                                    j = strInsuranceLine.ToUpper.IndexOf("(")
                                     If j >= 0 Then
-                                        Dim k = strKnownUntil.ToUpper.IndexOf(")")
+                                        Dim k = strInsuranceLine.ToUpper.IndexOf(")")
                                         If k >= 0 Then
-                                            strLabelCode = strKnownUntil.Substring(j + 1, k - j - 1)
+                                            strLabelCode = strInsuranceLine.Substring(j + 1, k - j - 1)
                                         Else
                                             strLabelCode = " "
                                         End If
@@ -323,22 +323,22 @@ Partial Public Class MainWindow
                                 If strLabelCode = "" Then
                                     strLabelCode = " "
                                 End If
-                                j = strKnownUntil.ToUpper.IndexOf("PAKKET:")
+                                j = strInsuranceLine.ToUpper.IndexOf("PAKKET:")
                                 If j > -1 Then
                                     ' "PAKKET:" is 7 characters, and j + 8 also skips one
                                     ' separator. The package runs to the end of the line, with "~"
                                     ' turned into spaces.
-                                    strPakket = strKnownUntil.Substring(j + 8)
+                                    strPakket = strInsuranceLine.Substring(j + 8)
                                     strPakket = Replace(strPakket, "~", " ")
-                                    j = strKnownUntil.ToUpper.IndexOf("NR.")
+                                    j = strInsuranceLine.ToUpper.IndexOf("NR.")
                                     ' Val reads digits after "NR. " and ignores spaces. Leading
                                     ' zeros are lost, so "012345678" becomes "12345678".
-                                    strVerzekerdenummer = CStr(Val(strKnownUntil.Substring(j + 4))).Trim
+                                    strVerzekerdenummer = CStr(Val(strInsuranceLine.Substring(j + 4))).Trim
                                     ' "UZOVI:" is 6 characters, and four characters after one
                                     ' separator are the code. Only lines holding both PAKKET: and
                                     ' UZOVI: add an insurance. Each one runs from 1 January of
                                     ' last year to one year from today.
-                                    j = strKnownUntil.ToUpper.IndexOf("UZOVI:")
+                                    j = strInsuranceLine.ToUpper.IndexOf("UZOVI:")
                                     If j > -1 Then
                                         lstRequest_Verzekeringen.Add(New Verzekering With {
                                         .EindDatum = Today.AddYears(1),
@@ -347,7 +347,7 @@ Partial Public Class MainWindow
                                         .Type = "",
                                         .LabelCode = strLabelCode,
                                         .Verzekerdenummer = strVerzekerdenummer,
-                                        .Uzovi = strKnownUntil.Substring(j + 7, 4)
+                                        .Uzovi = strInsuranceLine.Substring(j + 7, 4)
                                     })
                                     End If
                                 End If
@@ -444,20 +444,16 @@ Partial Public Class MainWindow
                     sSql_Patient &= "AND Treatment.Correction < 2 "
                     sSql_Patient &= "AND Item.AmountElementSurfaces > 0 "
                     ' The cutoff is 1 January of the year before the current one.
-                    Dim datePreviousYear As Date = Today.AddYears(-1)
-                    Dim ii_year As Integer = datePreviousYear.Year
-                    Dim i_month As Integer = 1
-                    Dim i_day As Integer = 1
-                    Dim iTreatmentYear As String = Format(New DateTime(ii_year, i_month, i_day), "MM/dd/yyyy")
+                    Dim strTreatmentDateFrom As String = Format(New DateTime(Today.Year - 1, 1, 1), "MM/dd/yyyy")
 
                     If IsSQLServer = False Then
-                        sSql_Patient &= "AND Treatment.TreatmentDate >=" & "#" & iTreatmentYear & "# "
+                        sSql_Patient &= "AND Treatment.TreatmentDate >=" & "#" & strTreatmentDateFrom & "# "
                         ' Treatment_ID descending inside each date keeps all rows of one treatment
                         ' together. The plan grouping below depends on this, because it starts a
                         ' new plan whenever TreatmentID changes.
                         sSql_Patient &= "ORDER BY Treatment.TreatmentDate ASC, Treatment.Treatment_ID DESC, TariffPrivate.Tariffcode_Dutch ASC, Item.AmountElementSurfaces ASC"
                     Else
-                        sSql_Patient &= "AND Treatment.TreatmentDate >='" & iTreatmentYear & "' "
+                        sSql_Patient &= "AND Treatment.TreatmentDate >='" & strTreatmentDateFrom & "' "
                         sSql_Patient &= "ORDER BY Treatment.TreatmentDate ASC, Treatment.Treatment_ID DESC, TariffPrivate.Tariffcode_Dutch ASC, Item.AmountElementSurfaces ASC"
                     End If
                     ' The patient ID is a parameter, while the cutoff date is written into the SQL
@@ -470,13 +466,13 @@ Partial Public Class MainWindow
                             oCmd.Connection.Open()
                         End If
                         reader = oCmd.ExecuteReader(CommandBehavior.Default)
-                        Dim strCodeKerns As String = String.Empty
+                        Dim strAGB As String = String.Empty
                         Dim strCodePlan As String = String.Empty
                         Dim strElement As String = String.Empty
                         Dim dubHonorarium As Double = 0.0
-                        Dim dubBelastingen As Double = 0.0
+                        Dim dubTechniek As Double = 0.0
                         Dim intKeren As Integer = 0
-                        Dim intDentalLocationHulp As Integer = 0
+                        Dim intTariffPrivateID As Integer = 0
                         Dim intItemID As Integer = 0
                         Dim dateTreatmentDateHulp As Date = Now()
                         Dim intDentalLocation As Integer = 0
@@ -491,17 +487,17 @@ Partial Public Class MainWindow
 
                         ' Every array starts with one slot. iCounter is always the index of the
                         ' next free slot, so UBound is one past the last filled entry and that
-                        ' slot has Honorarium 0.
+                        ' slot's Techniek amount is 0.
                         ReDim Preserve i_Kaak(iCounter)
-                        ReDim Preserve strPatientPage_TariffPrivateID(iCounter)
-                        ReDim Preserve strPatientPage_ItemID(iCounter)
+                        ReDim Preserve intPatientPage_TariffPrivateID(iCounter)
+                        ReDim Preserve intPatientPage_ItemID(iCounter)
 
-                        ReDim Preserve strPatientPage_Description(iCounter)
-                        ReDim Preserve strPatientPage_PlacePreFix(iCounter)
-                        ReDim Preserve strPatientPage_Honorarium(iCounter)
+                        ReDim Preserve strPatientPage_Voorloopcode(iCounter)
+                        ReDim Preserve strPatientPage_Code(iCounter)
+                        ReDim Preserve dubPatientPage_Techniek(iCounter)
                         ReDim Preserve strPatientPage_Element(iCounter)
                         ReDim Preserve iPatientPage_KerenOrElementSurfaces(iCounter)
-                        ReDim Preserve strPatientPage_Machtiging(iCounter)
+                        ReDim Preserve blnPatientPage_Machtiging(iCounter)
                         ReDim Preserve strPatientPage_AGB(iCounter)
 
                         While reader.Read()
@@ -512,22 +508,22 @@ Partial Public Class MainWindow
                             If (iTreatmentStoredID <> CLng(reader.Item("TreatmentID"))) Then
                                 If iTreatmentStoredID > 0 Then
                                     ' add request_plan to list
-                                    For iCode = LBound(strPatientPage_PlacePreFix) To UBound(strPatientPage_PlacePreFix)
+                                    For iCode = LBound(strPatientPage_Code) To UBound(strPatientPage_Code)
                                         ' Flushed items take IsDone, PartOfPlan and TreatmentDate
                                         ' from the most recently read row, not from the row that
                                         ' buffered them.
-                                        If strPatientPage_Honorarium(iCode) <> 0 Then
+                                        If dubPatientPage_Techniek(iCode) <> 0 Then
                                             request_Plan.Behandelingen.Add(New PlanBehandeling With {
-                                    .Code = TariffCode2TrimmedExtendedCode(strPatientPage_PlacePreFix(iCode)),
+                                    .Code = TariffCode2TrimmedExtendedCode(strPatientPage_Code(iCode)),
                                     .Element = strPatientPage_Element(iCode),
-                                    .ItemID = strPatientPage_ItemID(iCode),
+                                    .ItemID = intPatientPage_ItemID(iCode),
                                     .Honorarium = 0,
                                     .Kaak = i_Kaak(iCode),
-                                    .Voorloopcode = strPatientPage_Description(iCode),
-                                    .Machtiging = strPatientPage_Machtiging(iCode),
+                                    .Voorloopcode = strPatientPage_Voorloopcode(iCode),
+                                    .Machtiging = blnPatientPage_Machtiging(iCode),
                                     .Keren = iPatientPage_KerenOrElementSurfaces(iCode),
                                     .LaboratoryCosts = Nothing,
-                                    .MaterialCosts = CInt(strPatientPage_Honorarium(iCode) * 100.0),
+                                    .MaterialCosts = CInt(dubPatientPage_Techniek(iCode) * 100.0),
                                     .TechnicalCosts = Nothing,
                                     .IsDone = blnIsDone,
                                     .PartOfPlan = strPartOfPlan,
@@ -535,7 +531,7 @@ Partial Public Class MainWindow
                                     .TreatmentDate = dateTreatmentDateHulp,
                                     .AGB = strPatientPage_AGB(iCode)
                                 })
-                                            strPatientPage_Honorarium(iCode) = 0
+                                            dubPatientPage_Techniek(iCode) = 0
                                         End If
                                     Next
                                     If request_Plan.Behandelingen.Count <> 0 Then
@@ -567,18 +563,18 @@ Partial Public Class MainWindow
                             End If
 
                             ' C001 to C003 never get a leading code. Other codes containing "002"
-                            ' or "003" anywhere get "014" when bIsLeeftijdMinder65 is set, and
+                            ' or "003" anywhere get "014" when bIsLeeftijdMinder18 is set, and
                             ' otherwise the digits they matched.
                             If strCodePlan.Trim <> "C001" And strCodePlan.Trim <> "C002" And strCodePlan.Trim <> "C003" Then
                                 If InStr(strCodePlan, "002") > 0 Then
-                                    If bIsLeeftijdMinder65 Then
+                                    If bIsLeeftijdMinder18 Then
                                         strCodeVoorloop = "014"
                                     Else
                                         strCodeVoorloop = "002"
                                     End If
                                 Else
                                     If InStr(strCodePlan, "003") > 0 Then
-                                        If bIsLeeftijdMinder65 Then
+                                        If bIsLeeftijdMinder18 Then
                                             strCodeVoorloop = "014"
                                         Else
                                             strCodeVoorloop = "003"
@@ -591,7 +587,7 @@ Partial Public Class MainWindow
                                 strCodeVoorloop = ""
                             End If
 
-                            strCodeKerns = reader.Item("AGB").ToString
+                            strAGB = reader.Item("AGB").ToString
 
                             ' An element of 0 is sent as an empty string.
                             strElement = CInt(Val(reader.Item("Element").ToString()))
@@ -609,14 +605,14 @@ Partial Public Class MainWindow
                             End If
 
                             dateTreatmentDateHulp = reader.Item("TreatmentDate")
-                            dubBelastingen = reader.Item("Techniek")
+                            dubTechniek = reader.Item("Techniek")
                             If IsSQLServer = False Then
                                 ' The query selects TariffPrivate_ID from two tables. Under
                                 ' Access, the Item column is read by its qualified name. The value
                                 ' is passed to UPT2Code.
-                                intDentalLocationHulp = CInt(Val(reader.Item("Item.TariffPrivate_ID").ToString()))
+                                intTariffPrivateID = CInt(Val(reader.Item("Item.TariffPrivate_ID").ToString()))
                             Else
-                                intDentalLocationHulp = CInt(Val(reader.Item("TariffPrivate_ID").ToString()))
+                                intTariffPrivateID = CInt(Val(reader.Item("TariffPrivate_ID").ToString()))
                             End If
                             intItemID = CInt(Val(reader.Item("ID").ToString))
                             intDentalLocation = reader.Item("Kaak")
@@ -670,54 +666,54 @@ Partial Public Class MainWindow
                                     And strCodePlan.Trim <> "J001" And strCodePlan.Trim <> "J002" And strCodePlan.Trim <> "K001" And strCodePlan.Trim <> "K002" And strCodePlan.Trim <> "K003" Then
 
                                         Dim lngElement As Long = CLng(reader.Item("AmountElementSurfaces")) Mod 100000
-                                        strCodePlan = strCodePlan.Substring(0, 1) & UPT2Code(lngElement, intDentalLocationHulp, dateTreatmentDateHulp)
+                                        strCodePlan = strCodePlan.Substring(0, 1) & UPT2Code(lngElement, intTariffPrivateID, dateTreatmentDateHulp)
 
                                         ' The two spaces keep the code at least three characters
                                         ' long, so Substring(1, 2) cannot throw when UPT2Code
                                         ' returns an empty string.
                                         strCodePlan &= "  "
                                         If strCodePlan.Substring(1, 2) <> "00" Then
-                                            strPatientPage_ItemID(iCounter) = intItemID
-                                            strPatientPage_TariffPrivateID(iCounter) = intDentalLocationHulp
-                                            strPatientPage_PlacePreFix(iCounter) = strCodePlan
-                                            strPatientPage_Description(iCounter) = strCodeVoorloop
-                                            strPatientPage_Honorarium(iCounter) = dubBelastingen
+                                            intPatientPage_ItemID(iCounter) = intItemID
+                                            intPatientPage_TariffPrivateID(iCounter) = intTariffPrivateID
+                                            strPatientPage_Code(iCounter) = strCodePlan
+                                            strPatientPage_Voorloopcode(iCounter) = strCodeVoorloop
+                                            dubPatientPage_Techniek(iCounter) = dubTechniek
                                             strPatientPage_Element(iCounter) = strElement
                                             iPatientPage_KerenOrElementSurfaces(iCounter) = intKeren
-                                            strPatientPage_AGB(iCounter) = strCodeKerns
+                                            strPatientPage_AGB(iCounter) = strAGB
                                             i_Kaak(iCounter) = intDentalLocation
-                                            strPatientPage_Machtiging(iCounter) = blnMachtiging
+                                            blnPatientPage_Machtiging(iCounter) = blnMachtiging
                                             iCounter += 1
-                                            ReDim Preserve strPatientPage_Honorarium(iCounter)
+                                            ReDim Preserve dubPatientPage_Techniek(iCounter)
                                             ReDim Preserve strPatientPage_Element(iCounter)
-                                            ReDim Preserve strPatientPage_PlacePreFix(iCounter)
-                                            ReDim Preserve strPatientPage_Description(iCounter)
-                                            ReDim Preserve strPatientPage_ItemID(iCounter)
-                                            ReDim Preserve strPatientPage_TariffPrivateID(iCounter)
+                                            ReDim Preserve strPatientPage_Code(iCounter)
+                                            ReDim Preserve strPatientPage_Voorloopcode(iCounter)
+                                            ReDim Preserve intPatientPage_ItemID(iCounter)
+                                            ReDim Preserve intPatientPage_TariffPrivateID(iCounter)
                                             ReDim Preserve iPatientPage_KerenOrElementSurfaces(iCounter)
-                                            ReDim Preserve strPatientPage_Machtiging(iCounter)
+                                            ReDim Preserve blnPatientPage_Machtiging(iCounter)
                                             ReDim Preserve i_Kaak(iCounter)
                                             ReDim Preserve strPatientPage_AGB(iCounter)
                                         Else
-                                            strPatientPage_ItemID(iCounter) = intItemID
-                                            strPatientPage_TariffPrivateID(iCounter) = intDentalLocationHulp
-                                            strPatientPage_PlacePreFix(iCounter) = strCodePlan
-                                            strPatientPage_Description(iCounter) = strCodeVoorloop
-                                            strPatientPage_Honorarium(iCounter) = dubBelastingen
+                                            intPatientPage_ItemID(iCounter) = intItemID
+                                            intPatientPage_TariffPrivateID(iCounter) = intTariffPrivateID
+                                            strPatientPage_Code(iCounter) = strCodePlan
+                                            strPatientPage_Voorloopcode(iCounter) = strCodeVoorloop
+                                            dubPatientPage_Techniek(iCounter) = dubTechniek
                                             strPatientPage_Element(iCounter) = strElement
                                             iPatientPage_KerenOrElementSurfaces(iCounter) = intKeren
-                                            strPatientPage_AGB(iCounter) = strCodeKerns
+                                            strPatientPage_AGB(iCounter) = strAGB
                                             i_Kaak(iCounter) = intDentalLocation
-                                            strPatientPage_Machtiging(iCounter) = blnMachtiging
+                                            blnPatientPage_Machtiging(iCounter) = blnMachtiging
                                             iCounter += 1
-                                            ReDim Preserve strPatientPage_Honorarium(iCounter)
+                                            ReDim Preserve dubPatientPage_Techniek(iCounter)
                                             ReDim Preserve strPatientPage_Element(iCounter)
-                                            ReDim Preserve strPatientPage_PlacePreFix(iCounter)
-                                            ReDim Preserve strPatientPage_Description(iCounter)
-                                            ReDim Preserve strPatientPage_ItemID(iCounter)
-                                            ReDim Preserve strPatientPage_TariffPrivateID(iCounter)
+                                            ReDim Preserve strPatientPage_Code(iCounter)
+                                            ReDim Preserve strPatientPage_Voorloopcode(iCounter)
+                                            ReDim Preserve intPatientPage_ItemID(iCounter)
+                                            ReDim Preserve intPatientPage_TariffPrivateID(iCounter)
                                             ReDim Preserve iPatientPage_KerenOrElementSurfaces(iCounter)
-                                            ReDim Preserve strPatientPage_Machtiging(iCounter)
+                                            ReDim Preserve blnPatientPage_Machtiging(iCounter)
                                             ReDim Preserve i_Kaak(iCounter)
                                             ReDim Preserve strPatientPage_AGB(iCounter)
                                         End If
@@ -740,17 +736,17 @@ Partial Public Class MainWindow
                                 ' This includes codes of two characters or fewer, which are
                                 ' skipped entirely.
                                 If blnAddCode = False Then
-                                    dubBelastingen = 0
+                                    dubTechniek = 0
                                     ' Takes the first buffered entry whose trimmed code equals
                                     ' this row's code and still holds an amount. Its amount moves
                                     ' into this treatment and is zeroed, so each buffered amount
                                     ' is used at most once.
-                                    For i As Integer = LBound(strPatientPage_PlacePreFix) To UBound(strPatientPage_PlacePreFix)
-                                        If strPatientPage_PlacePreFix(i) <> Nothing Then
-                                            If TariffCode2TrimmedExtendedCode(strPatientPage_PlacePreFix(i)) = strCodePlan Then
-                                                If strPatientPage_Honorarium(i) <> 0 Then
-                                                    dubBelastingen = strPatientPage_Honorarium(i)
-                                                    strPatientPage_Honorarium(i) = 0
+                                    For i As Integer = LBound(strPatientPage_Code) To UBound(strPatientPage_Code)
+                                        If strPatientPage_Code(i) <> Nothing Then
+                                            If TariffCode2TrimmedExtendedCode(strPatientPage_Code(i)) = strCodePlan Then
+                                                If dubPatientPage_Techniek(i) <> 0 Then
+                                                    dubTechniek = dubPatientPage_Techniek(i)
+                                                    dubPatientPage_Techniek(i) = 0
                                                     Exit For
                                                 End If
                                             End If
@@ -769,13 +765,13 @@ Partial Public Class MainWindow
                                     .Machtiging = blnMachtiging,
                                     .Keren = intKeren,
                                     .LaboratoryCosts = Nothing,
-                                    .MaterialCosts = CInt(dubBelastingen * 100),
+                                    .MaterialCosts = CInt(dubTechniek * 100),
                                     .TechnicalCosts = Nothing,
                                     .IsDone = blnIsDone,
                                     .PartOfPlan = strPartOfPlan,
                                     .Accident = blnAccident,
                                     .TreatmentDate = dateTreatmentDateHulp,
-                                    .AGB = strCodeKerns
+                                    .AGB = strAGB
                                 })
                                 End If
                             End If
@@ -787,20 +783,20 @@ Partial Public Class MainWindow
                         ' plan. The loop stops at UBound - 1 to leave out the always-empty free
                         ' slot.
                         If iTreatmentStoredID > 0 Then
-                            For i As Integer = LBound(strPatientPage_PlacePreFix) To UBound(strPatientPage_PlacePreFix) - 1
-                                If strPatientPage_PlacePreFix(i) IsNot Nothing Then
-                                    If strPatientPage_Honorarium(i) <> 0 Then
+                            For i As Integer = LBound(strPatientPage_Code) To UBound(strPatientPage_Code) - 1
+                                If strPatientPage_Code(i) IsNot Nothing Then
+                                    If dubPatientPage_Techniek(i) <> 0 Then
                                         request_Plan.Behandelingen.Add(New PlanBehandeling With {
-                                        .Code = TariffCode2TrimmedExtendedCode(strPatientPage_PlacePreFix(i)),
+                                        .Code = TariffCode2TrimmedExtendedCode(strPatientPage_Code(i)),
                                         .Element = strPatientPage_Element(i),
-                                        .ItemID = strPatientPage_ItemID(i),
+                                        .ItemID = intPatientPage_ItemID(i),
                                         .Honorarium = Nothing,
                                         .Kaak = i_Kaak(i),
-                                        .Voorloopcode = strPatientPage_Description(i),
-                                        .Machtiging = strPatientPage_Machtiging(i),
+                                        .Voorloopcode = strPatientPage_Voorloopcode(i),
+                                        .Machtiging = blnPatientPage_Machtiging(i),
                                         .Keren = iPatientPage_KerenOrElementSurfaces(i),
                                         .LaboratoryCosts = Nothing,
-                                        .MaterialCosts = CInt(strPatientPage_Honorarium(i) * 100),
+                                        .MaterialCosts = CInt(dubPatientPage_Techniek(i) * 100),
                                         .TechnicalCosts = Nothing,
                                         .IsDone = blnIsDone,
                                         .PartOfPlan = strPartOfPlan,
@@ -809,7 +805,7 @@ Partial Public Class MainWindow
                                         .AGB = strPatientPage_AGB(i)
                                     })
 
-                                        strPatientPage_Honorarium(i) = 0
+                                        dubPatientPage_Techniek(i) = 0
                                     End If
                                 End If
                             Next
@@ -838,7 +834,7 @@ Partial Public Class MainWindow
                     Try
                         lblStatusbar_CurrentStatus.Content = "Verbinden met de website van Pien Support."
                         Dim blnGoToPolicyPage As Boolean = False
-                        Dim strPienMessageForeColor As String
+                        Dim strPienMessage As String
                         Dim blnIsTabDents As Boolean
 
                         lblEstimatePresent.Visibility = System.Windows.Visibility.Visible
@@ -891,13 +887,13 @@ Partial Public Class MainWindow
                         blnIsTabDents = CBool(RibbonTab_Tab_Start_Group_SelectDate_RadioButton_SortOption_Sort_MeldaVik.IsChecked)
                         ' ShowPien returns an empty string on success. Any other text is shown to
                         ' the user in white.
-                        strPienMessageForeColor = ShowPien(blnGoToPolicyPage, blnIsTabDents)
-                        If strPienMessageForeColor = "" Then
+                        strPienMessage = ShowPien(blnGoToPolicyPage, blnIsTabDents)
+                        If strPienMessage = "" Then
                             Await Task.Delay(1000)
 
                             If URLPien <> "" Then
                                 If OpenInSeparateWindow Then
-                                    DirectCast(WebBrowserPien, System.Windows.UIElement).Visibility = System.Windows.Visibility.Hidden
+                                    WebBrowserPien.Visibility = System.Windows.Visibility.Hidden
                                     WebBrowserPienOud.Visibility = System.Windows.Visibility.Hidden
                                     lblLoading.Content = "De PDF wordt in een apart venster in de eigen browser getoond." & Environment.NewLine & "Dit kan worden aangepast via menu 'Instellingen Pien Support', vink 'Open de website van Pien Support in een apart venster."
                                     lblLoading.HorizontalContentAlignment = System.Windows.HorizontalAlignment.Center
@@ -926,8 +922,7 @@ Partial Public Class MainWindow
                                     If NeedsFallback Then
                                         NeedsFallback = False
                                         Try
-                                            Dim diTemp As DirectoryInfo = Nothing
-                                            diTemp = Directory.CreateDirectory(UserProfile_AppData_Directory_Temp)
+                                            Dim diTemp As DirectoryInfo = Directory.CreateDirectory(UserProfile_AppData_Directory_Temp)
                                             ' The Nothing browser folder uses the installed
                                             ' WebView2 runtime. The second argument sets the user
                                             ' data folder.
@@ -942,8 +937,7 @@ Partial Public Class MainWindow
                                         If NeedsFallback Then
                                             NeedsFallback = False
                                             Try
-                                                Dim diTemp As DirectoryInfo = Nothing
-                                                diTemp = Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TabDents\Database Test\Temp\"))
+                                                Dim diTemp As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TabDents\Database Test\Temp\"))
                                                 Dim oEnvironment As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(Nothing, diTemp.FullName, Nothing)
                                                 Await WebBrowserPien.EnsureCoreWebView2Async(oEnvironment)
                                                 lblStatusBar_Browser.Content = "Browser Edge 2"
@@ -957,7 +951,7 @@ Partial Public Class MainWindow
                                     If NeedsFallback Then
                                         NeedsFallback = False
                                         Try
-                                            DirectCast(WebBrowserPien, System.Windows.UIElement).Visibility = System.Windows.Visibility.Hidden
+                                            WebBrowserPien.Visibility = System.Windows.Visibility.Hidden
                                             lblLoading.Visibility = System.Windows.Visibility.Hidden
                                             ' NavigateToString renders URLPien as HTML content and
                                             ' does not navigate to it as an address.
@@ -971,7 +965,6 @@ Partial Public Class MainWindow
                                         End Try
                                         If NeedsFallback Then
                                             Dim strMessage As String = String.Empty
-                                            strMessage = String.Empty
                                             lblLoading.Visibility = System.Windows.Visibility.Visible
                                             strMessage &= "De geïnstalleerde versie van de Edge-browser is (nog) niet geschikt voor het tonen van gegevens binnnen het TabDents formulier." & Environment.NewLine & Environment.NewLine
                                             strMessage &= "Installeer de laatste versie van Edge om een betere gebruikerservaring te hebben." & Environment.NewLine & Environment.NewLine
@@ -994,7 +987,7 @@ Partial Public Class MainWindow
                                     Else
                                         lblLoading.Visibility = System.Windows.Visibility.Hidden
                                         WebBrowserPien.NavigateToString(URLPien)
-                                        DirectCast(WebBrowserPien, System.Windows.UIElement).Visibility = System.Windows.Visibility.Visible
+                                        WebBrowserPien.Visibility = System.Windows.Visibility.Visible
                                         m_bWebSiteVisible = True
                                         ' Marks WebView2 as ready, so the next call reuses it
                                         ' without creating a new environment.
@@ -1018,9 +1011,9 @@ Partial Public Class MainWindow
                             RibbonTab_Tab_Start_Group_Policy_Policy.IsEnabled = True
                         Else
                             lblLoading.Visibility = System.Windows.Visibility.Visible
-                            lblLoading.Content = strPienMessageForeColor
+                            lblLoading.Content = strPienMessage
                             lblLoading.Foreground = New SolidColorBrush(Colors.White)
-                            DirectCast(WebBrowserPien, System.Windows.UIElement).Visibility = System.Windows.Visibility.Hidden
+                            WebBrowserPien.Visibility = System.Windows.Visibility.Hidden
                             WebBrowserPienOud.Visibility = System.Windows.Visibility.Hidden
                             m_bWebSiteVisible = False
                             m_bWebView2Active = False
@@ -1046,7 +1039,7 @@ Partial Public Class MainWindow
                 lblLoading.Content = "Patiëntgegevens opvragen... niet geslaagd."
             Finally
                 ProgressBar.Visibility = System.Windows.Visibility.Hidden
-                ProgressBar.Width = "0"
+                ProgressBar.Width = 0
                 ProgressBar.IsIndeterminate = False
                 Dim ts As TimeSpan = DateTime.Now - StartTime
                 ' ErrorText is set by retries, and with a single space when no patient row was
