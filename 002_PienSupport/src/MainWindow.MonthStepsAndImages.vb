@@ -30,8 +30,7 @@ Partial Public Class MainWindow
         Try
             Try
                 ' Zoek naar de Visual die event raised en klim up tot datepicker
-                Dim depObject = DirectCast(sender, DependencyObject)
-                Dim visual = TryCast(depObject, Visual)
+                Dim visual = TryCast(sender, Visual)
                 ' The climb stops after about a hundred parents. If no DatePicker is found, or the
                 ' sender is not a Visual, datePicker stays Nothing and only the month buttons are
                 ' refreshed.
@@ -178,7 +177,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -190,7 +189,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -202,7 +201,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -261,7 +260,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Next_Click(Nothing, e)
 
     End Sub
 
@@ -270,7 +269,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Next_Click(Nothing, e)
 
     End Sub
 
@@ -279,7 +278,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_From_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_From_Next_Click(Nothing, e)
 
     End Sub
 
@@ -325,7 +324,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -334,7 +333,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -343,7 +342,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Previous_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Previous_Click(Nothing, e)
 
     End Sub
 
@@ -390,7 +389,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Next_Click(Nothing, e)
 
     End Sub
 
@@ -399,7 +398,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Next_Click(Nothing, e)
 
     End Sub
 
@@ -408,7 +407,7 @@ Partial Public Class MainWindow
         e.Handled = True
 
         'Geef het weer
-        BtnMonth_Until_Next_Click(Nothing, CType(e, RoutedEventArgs))
+        BtnMonth_Until_Next_Click(Nothing, e)
 
     End Sub
 
@@ -470,8 +469,6 @@ Partial Public Class MainWindow
             ' and the outer Catch leaves every image unchanged.
             Dim source As PresentationSource = PresentationSource.FromVisual(Me)
             Dim matrix As Matrix = source.CompositionTarget.TransformToDevice
-            'de variabele wordt hier nergens meer in gebruikt!
-            Dim transform As New ScaleTransform(1 / CType(matrix.M11, Double), 1 / CType(matrix.M22, Double))
 
             ' M11 is the horizontal device scale: 2.0 at 200 % (192 dpi) and 1.5 at 150 % (144
             ' dpi). Larger files are picked so icons stay sharp at the same layout size; for
@@ -611,10 +608,8 @@ Partial Public Class MainWindow
             imgStatusbar_BrowserStatus.MaxHeight = 16
 
             Try
-                Dim imageStore As ImageStore = Nothing
-
                 'Afbeeldingstilen aanpassen aan vensterresolutie
-                imageStore = New ImageStore With {
+                Dim imageStore As New ImageStore With {
                         .SelectDateCalendar = New BitmapImage(New Uri("Images/table_selection_cell_" + m_strExtraSmallImageSource_Datepicker + ".png", UriKind.Relative)),
                         .SelectDateArrow = New BitmapImage(New Uri("Images/navigate_down_" + m_strExtraSmallImageSource_Datepicker + ".png", UriKind.Relative))
                     }

@@ -250,17 +250,14 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub RibbonTab_Tab_Start_Group_SelectDate_Select_Click(sender As Object, e As RoutedEventArgs)
-        ' New Date(1, 1, 1) equals Date.MinValue.
-        Dim date_Month As Date = New Date(1, 1, 1)
-        ResetData_PatientAsync(False, date_Month)
+        ResetData_PatientAsync(False, Date.MinValue)
 
         ' The button disables itself after use and is enabled again only through the date checks.
         RibbonTab_Tab_Start_Group_SelectDate_Select.IsEnabled = False
     End Sub
 
     Private Sub RibbonTab_Tab_Start_Group_Policy_Policy_Click(sender As Object, e As RoutedEventArgs)
-        Dim date_Month As Date = New Date(1, 1, 1)
-        ResetData_PatientAsync(True, date_Month)
+        ResetData_PatientAsync(True, Date.MinValue)
         ' The Select button is re-evaluated only when no load is in progress.
         If Not m_bIsLoading Then SetEnabled_RibbonTab_Tab_Start_Group_SelectDate_Select()
     End Sub
@@ -359,24 +356,24 @@ Partial Public Class MainWindow
         'Find the type of TextBox the caller is.
         Dim picker As DatePicker = Nothing
         Try
-            Dim DependencyObjectStackPanelDateFormat As Visual = TryCast(CType(sender, DependencyObject), Visual)
+            Dim currentVisual As Visual = TryCast(sender, Visual)
 
             'BugFix <StackPanelDateFormat>
             Dim iLoop As Long = 0
             ' This walks up the visual tree from the inner text box to the DatePicker that owns
             ' it. The search stops after roughly 100 levels, so a detached box cannot loop
             ' forever.
-            Do While Not DependencyObjectStackPanelDateFormat Is Nothing
+            Do While Not currentVisual Is Nothing
 
-                If TypeOf DependencyObjectStackPanelDateFormat Is DatePicker Then
-                    picker = TryCast(DependencyObjectStackPanelDateFormat, DatePicker)
+                If TypeOf currentVisual Is DatePicker Then
+                    picker = TryCast(currentVisual, DatePicker)
                     Exit Do
                 Else
                     If iLoop > 100 Then
                         Exit Do
                     End If
                 End If
-                DependencyObjectStackPanelDateFormat = TryCast(VisualTreeHelper.GetParent(DependencyObjectStackPanelDateFormat), Visual)
+                currentVisual = TryCast(VisualTreeHelper.GetParent(currentVisual), Visual)
                 iLoop += 1
             Loop
         Catch ex As Exception

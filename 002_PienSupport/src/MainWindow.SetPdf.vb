@@ -67,7 +67,7 @@ Partial Public Class MainWindow
         ' is set.
         If m_bPdfHasBeenSaved Then
 
-            RibbonTab_Tab_Start_Group_Pdf.Header = ("De Pdf is opgeslagen in patiëntenmap")
+            RibbonTab_Tab_Start_Group_Pdf.Header = "De Pdf is opgeslagen in patiëntenmap"
             RibbonTab_Tab_Start_Group_Pdf_RibbonButton_Save.IsEnabled = False
             RibbonApplicationMenuMenuItem_Save.IsEnabled = False
             RibbonApplicationMenuMenuItem_Save.Header = "Opslaan Pdf Is gedaan"
@@ -76,7 +76,7 @@ Partial Public Class MainWindow
 
         ProgressBar.Visibility = Visibility.Hidden
         ProgressBar.IsIndeterminate = False
-        ProgressBar.Width = ("0")
+        ProgressBar.Width = 0
     End Sub
 
 

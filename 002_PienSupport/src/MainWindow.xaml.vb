@@ -66,7 +66,7 @@ Partial Public Class MainWindow
         WebBrowserPienOud.Visibility = Visibility.Hidden
 
         ProgressBar.IsIndeterminate = True
-        ProgressBar.Width = "150"
+        ProgressBar.Width = 150
         ProgressBar.Visibility = Visibility.Visible
 
         Try
@@ -81,8 +81,6 @@ Partial Public Class MainWindow
                 Dim dblWidth As Double = 0
                 Dim dblHeight As Double = 0
                 Dim bIsMaximized As Boolean = False
-
-                My.Computer.Registry.CurrentUser.OpenSubKey(RegistryPath & "PienSupport")
 
                 If My.Computer.Registry.CurrentUser.OpenSubKey(RegistryPath & "PienSupport").GetValue("IsMaximized") IsNot Nothing Then
                     ' A stored value that does not convert makes CBool or CDbl throw. The Catch
@@ -190,7 +188,7 @@ Partial Public Class MainWindow
 
         ' This reverses the indeterminate progress bar that was shown during initialization.
         ProgressBar.Visibility = Visibility.Hidden
-        ProgressBar.Width = "0"
+        ProgressBar.Width = 0
         ProgressBar.IsIndeterminate = False
 
         lblStatusbar_CurrentStatus.Content = "Gereed"
@@ -203,16 +201,13 @@ Partial Public Class MainWindow
         SetToolBarButtonsSize()
 
         'Init rij
-        Dim ze_rij1 As String = Trim(My.Application.MijnCommand.ToString)
+        Dim strStartCommand As String = Trim(My.Application.MijnCommand.ToString)
 
         Dim intYear As Integer = Now.Year
         Dim intMonth As Integer = 1
         Dim intDay As Integer = 1
 
-        Dim dDateFrom As Date = New Date(intYear, intMonth, DateTime.DaysInMonth(intYear, intMonth))
-        Dim dDateUntil As Date = New Date(intYear, intMonth, 1)
-
-        Dim dDateToday As Date = New Date(1, 1, 1)
+        Dim dDateStartCommand As Date = Date.MinValue
 
         Dim strCommand As String = String.Empty
 
@@ -221,25 +216,25 @@ Partial Public Class MainWindow
             ' The start command is read as anything up to "]", then the patient number, then "("
             ' followed by a date. The year, month and day sit at characters 0-3, 5-6 and 8-9 after
             ' the "(". Example: "... ] 1234 (yyyy-mm-dd" gives patient "1234" and that date.
-            Dim intStartposition As Integer = ze_rij1.IndexOf("]")
+            Dim intStartposition As Integer = strStartCommand.IndexOf("]")
 
             ' Without a "]", the patient number stays empty and the default date range below is
             ' used.
             If intStartposition > -1 Then
-                ze_rij1 = Trim(ze_rij1.Substring(intStartposition + 1))
+                strStartCommand = Trim(strStartCommand.Substring(intStartposition + 1))
 
-                intStartposition = ze_rij1.IndexOf("(")
+                intStartposition = strStartCommand.IndexOf("(")
 
                 ' At least ten characters must follow the "(", or Substring throws. Without a "(",
                 ' the year, month and day keep their defaults.
                 If intStartposition > -1 Then
-                    strCommand = Trim(ze_rij1.Substring(intStartposition + 1))
+                    strCommand = Trim(strStartCommand.Substring(intStartposition + 1))
                     intYear = CInt(Val(strCommand.Substring(0, 4)))
                     intMonth = CInt(Val(strCommand.Substring(5, 2)))
                     intDay = CInt(Val(strCommand.Substring(8, 2)))
 
                     ' A month of 0 or a day past the end of the month makes New Date throw here.
-                    dDateToday = New Date(intYear, intMonth, intDay)
+                    dDateStartCommand = New Date(intYear, intMonth, intDay)
 
                     strCommand = "1-1-" & strCommand.Substring(0, 4)
 
@@ -247,38 +242,38 @@ Partial Public Class MainWindow
 
                 ' Val reads the leading number and stops at the "(", so "1234 (..." becomes
                 ' "1234". Text with no leading number gives "0".
-                ze_rij1 = Val(ze_rij1).ToString
-                m_strPatientNumber = ze_rij1
+                strStartCommand = Val(strStartCommand).ToString
+                m_strPatientNumber = strStartCommand
 
             End If
 
         End If
 
         Dim bSetToday As Boolean = True
-        ' Date(1, 1, 1) marks that no date came with the start command. In that case From is 1
+        ' Date.MinValue marks that no date came with the start command. In that case From is 1
         ' January of the current year and Until is today. With a date, both pickers get that
         ' single day.
-        If dDateToday = New Date(1, 1, 1) Then
+        If dDateStartCommand = Date.MinValue Then
             DatePicker_From.SelectedDate = New Date(intYear, intMonth, intDay)
-            DatePicker_Until.SelectedDate = New Date(Now.Year, Now.Month, Now.Day)
+            DatePicker_Until.SelectedDate = Today
         Else
-            DatePicker_From.SelectedDate = dDateToday
-            DatePicker_Until.SelectedDate = dDateToday
+            DatePicker_From.SelectedDate = dDateStartCommand
+            DatePicker_Until.SelectedDate = dDateStartCommand
             bSetToday = False
         End If
 
         DatePicker_From.DisplayDateStart = New Date(Now.Year - 1, 1, 1)
-        DatePicker_From.DisplayDateEnd = New Date(Now.Year, Now.Month, Now.Day)
+        DatePicker_From.DisplayDateEnd = Today
 
         DatePicker_Until.DisplayDateStart = New Date(Now.Year - 1, 1, 1)
-        DatePicker_Until.DisplayDateEnd = New Date(Now.Year, Now.Month, Now.Day)
+        DatePicker_Until.DisplayDateEnd = Today
 
         SetEnabled_NextAndPreviousMonth()
 
         SetEnabled_RibbonTab_Tab_Start_Group_SelectDate_Select()
 
 
-        ResetData_PatientAsync(bSetToday, dDateToday)
+        ResetData_PatientAsync(bSetToday, dDateStartCommand)
 
 
         ' The loading flag is cleared only after the date pickers have been set and the patient
@@ -293,16 +288,12 @@ Partial Public Class MainWindow
         RibbonTab_Tab_Start_Group_Policy_Policy.IsEnabled = False
 
 
+        ' Errors from Activate and Focus are swallowed, so they never abort loading.
         Try
+            Activate()
+            Focus()
+        Catch ex As Exception
 
-        Finally
-            ' Errors from Activate and Focus are swallowed, so they never abort loading.
-            Try
-                Activate()
-                Focus()
-            Catch ex As Exception
-
-            End Try
         End Try
 
     End Sub
