@@ -61,7 +61,7 @@ Public Class PienRequest
     ''' </summary>
     Public Function ToJSONString(bOnlyPolicy As Boolean, SortOrderMeldaVik As Boolean) As String
         Dim bResult As New StringBuilder
-        Dim sQuote As String = Chr(34)
+        Dim sQuote As String = ControlChars.Quote
         Dim bFirst As Boolean = False
 
         Dim sStep As String = "   "

@@ -179,7 +179,7 @@ Public Class PlanBehandeling
     Public Function ToJSONString() As String
 
         Dim bResult As New StringBuilder
-        Dim sQuote As String = Chr(34)
+        Dim sQuote As String = ControlChars.Quote
         Dim sStep As String = "   "
 
         With bResult

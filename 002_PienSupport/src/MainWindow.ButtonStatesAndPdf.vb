@@ -148,20 +148,20 @@ Partial Public Class MainWindow
         Dim Browser As String = ""
 
         'Get the ProgId that corresponds to "Default web browser" in registry
-        Dim AtSign = Chr(34)                'Set @ = Chr(34) to purge \browser.exe \/:*?<>|""
-        Dim vTemp As String = ""
+        Dim Quote = ControlChars.Quote              'The double quote, purged from the registered command
+        Dim UserChoiceProgId As String = ""
         Dim oKey As RegistryKey = Nothing
 
         Try
             ' Any missing key or value fails here and sends the lookup to the HTTP fallback below.
             Dim oUserChoiceKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(UserChoice, False)
-            vTemp = CStr(oUserChoiceKey.GetValue(ProgId))
+            UserChoiceProgId = CStr(oUserChoiceKey.GetValue(ProgId))
             oUserChoiceKey.Close()
-            oKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(vTemp & BrowserOpenCommand, False)
+            oKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(UserChoiceProgId & BrowserOpenCommand, False)
             ' Example: "C:\Prog\B.exe" --single-argument %1 becomes c:\prog\b.exe
             ' --single-argument %1 after lower-casing and quote stripping, and the cut below keeps
             ' c:\prog\b.exe.
-            Browser = oKey.GetValue(Nothing).ToString.ToLower.Replace(AtSign, "")
+            Browser = oKey.GetValue(Nothing).ToString.ToLower.Replace(Quote, "")
             If Not Browser.EndsWith("exe") Then
                 ' Keeps everything up to and including the last ".exe", which drops the
                 ' command-line arguments.
@@ -176,7 +176,7 @@ Partial Public Class MainWindow
                 ' The fallback uses the command registered for the HTTP protocol class, with the
                 ' same quote stripping and cut.
                 oKey = My.Computer.Registry.ClassesRoot.OpenSubKey("HTTP\shell\open\command", False)
-                Browser = oKey.GetValue(Nothing).ToString.ToLower.Replace(AtSign, "")
+                Browser = oKey.GetValue(Nothing).ToString.ToLower.Replace(Quote, "")
                 If Not Browser.EndsWith("exe") Then
                     Browser = Browser.Substring(0, Browser.LastIndexOf(".exe") + 4)
                 End If
@@ -312,7 +312,6 @@ Partial Public Class MainWindow
                                 strCommand = "INSERT INTO Letters(Patient_ID, Letters_URL)"
                                 strCommand += "VALUES (?, ?)"
                                 Dim cmd As New OleDbCommand(strCommand, con)
-                                cmd = New OleDbCommand(strCommand, con)
                                 cmd.Parameters.AddWithValue("@Patient_ID", CurrentPatient.Nummer)
                                 ' Dir returns only the file name, so Letters_URL holds the name
                                 ' without its folder.

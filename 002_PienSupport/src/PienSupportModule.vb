@@ -23,7 +23,7 @@ Module PienSupportModule
     Private m_strUserProfile_AppData_Directory_Temp As String = String.Empty
     Private m_strCurrentPath_Photos As String = String.Empty
     Private m_strCurrentPath As String = CurrentPath()
-    Private m_str509CertificateFriendlyName As String = String.Empty
+    Private m_strX509CertificateFriendlyName As String = String.Empty
     Private m_strURLPienSupportAddress As String = String.Empty
     Private m_bOpenInSeparateWindow As Boolean = False
     Private _CurrentVerzekeringen As New List(Of Verzekering)
@@ -611,10 +611,10 @@ Module PienSupportModule
 
     Friend Property X509CertificateFriendlyName As String
         Get
-            Return m_str509CertificateFriendlyName
+            Return m_strX509CertificateFriendlyName
         End Get
         Set(ByVal value As String)
-            m_str509CertificateFriendlyName = value
+            m_strX509CertificateFriendlyName = value
         End Set
     End Property
 
@@ -786,10 +786,10 @@ Module PienSupportModule
             Return ""
         End If
 
-        Dim x = Regex.Replace(sList(1), "<.*?>", "")
-        x = x.Replace("</head></html>", "")
-        x = x.Substring(5, x.Length - 8) ' remove leading URL= and trailing " left over of the original string removal
-        Return x
+        Dim strUrl = Regex.Replace(sList(1), "<.*?>", "")
+        strUrl = strUrl.Replace("</head></html>", "")
+        strUrl = strUrl.Substring(5, strUrl.Length - 8) ' remove leading URL= and trailing " left over of the original string removal
+        Return strUrl
     End Function
 
     Friend Function GetDefaultBrowser() As String
@@ -803,7 +803,7 @@ Module PienSupportModule
             regKey = Registry.ClassesRoot.OpenSubKey(approgId + "\shell\open\command", False)
 
             'get rid of the enclosing quotes
-            result = regKey.GetValue(Nothing).ToString().ToLower().Replace(If(removeStrings Is Nothing, "", removeStrings), "")
+            result = regKey.GetValue(Nothing).ToString().ToLower().Replace(removeStrings, "")
 
             If Not result.EndsWith("exe") Then
                 'get rid of all command line arguments (The first .exe is the one we want)
@@ -864,7 +864,6 @@ Module PienSupportModule
     Friend Sub InitilizeAll()
         Try
             If My.Computer.Registry.CurrentUser.CreateSubKey(RegistryPath & "PienSupport") IsNot Nothing Then
-                Dim strSubKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(RegistryPath & "PienSupport")
                 X509CertificateFriendlyName = ""
                 URLPienSupportAddress = ""
                 If IsProduction Then

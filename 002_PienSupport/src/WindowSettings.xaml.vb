@@ -26,14 +26,13 @@ Public Class WindowSettings
         'Hier worden de veranderde gegevens opgeslagen
         If _IsDirty Then
             Select Case MsgBox("De veranderde waarden opslaan?", MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")
-                ' 1 is OK, and a failed save cancels the close. 2 is Cancel, which closes without
-                ' saving.
-                Case 1
+                ' A failed save cancels the close. Cancel closes without saving.
+                Case MsgBoxResult.Ok
                     'OK
                     If Not SaveSettings() Then
                         e.Cancel = True
                     End If
-                Case 2
+                Case MsgBoxResult.Cancel
                     'Cancel
             End Select
 
@@ -43,13 +42,13 @@ Public Class WindowSettings
     Private Sub BtnClose_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         If _IsDirty Then
             Select Case MsgBox("De veranderde waarden opslaan?", MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")
-                Case 1
+                Case MsgBoxResult.Ok
                     'OK
                     If Not SaveSettings() Then
                         ' A failed test leaves the window open.
                         Exit Sub
                     End If
-                Case 2
+                Case MsgBoxResult.Cancel
                     'Cancel
                     ' Closes without saving, and Closing does not ask a second time.
                     _IsDirty = False
@@ -62,9 +61,9 @@ Public Class WindowSettings
 
     Private Sub BtnSave_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Select Case MsgBox("De ingevoerde waarden worden eerst getest alvorens te worden gebruikt.", MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")
-            Case 1
+            Case MsgBoxResult.Ok
                 'OK
-            Case 2
+            Case MsgBoxResult.Cancel
                 'Cancel
                 Exit Sub
         End Select
@@ -147,7 +146,7 @@ Public Class WindowSettings
     Private Sub BtnReset_Click(sender As Object, e As RoutedEventArgs)
 
         Select Case MsgBox("De standaard waarden worden hersteld." & System.Environment.NewLine, MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.MsgBoxSetForeground, "MeldaVik")
-            Case 1
+            Case MsgBoxResult.Ok
                 'OK
                 URLPienSupportAddress = URLPienSupportDefaultAddress
                 X509CertificateFriendlyName = m_strx509CertificateFriendlyName
@@ -156,7 +155,7 @@ Public Class WindowSettings
                 txtx509CertificateFriendlyName.Text = m_strx509CertificateFriendlyName
 
                 SetSaveEnabled()
-            Case 2
+            Case MsgBoxResult.Cancel
                 'Cancel
         End Select
 
@@ -166,7 +165,7 @@ Public Class WindowSettings
         SetSaveEnabled()
 
     End Sub
-    Private Sub Txt509CertificateFriendlyName_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles txtx509CertificateFriendlyName.TextChanged
+    Private Sub TxtX509CertificateFriendlyName_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles txtx509CertificateFriendlyName.TextChanged
 
         SetSaveEnabled()
 
